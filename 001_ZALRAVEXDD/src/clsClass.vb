@@ -183,6 +183,12 @@ Option Strict On
         End Get
     End Property
 
+    Public ReadOnly Property zdDDClassInfo() As DataTable
+        Get
+            Return Me.Tables(TB_DDCLASSINFO)
+        End Get
+    End Property
+
     Public ReadOnly Property MainTableRowCount() As Integer
         Get
             Return Me.Tables(TB_DDCLASSINFO).Rows.Count

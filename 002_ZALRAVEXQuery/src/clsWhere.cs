@@ -56,6 +56,20 @@ namespace ZALRAVEX.Query
 				_MappingName = value;
 			}
 		}
+		public DataTable tblWhere
+		{
+			get
+			{
+				return this.Tables[TB_WHERE];
+			}
+		}
+		public DataTable tblWhereSelect
+		{
+			get
+			{
+				return this.Tables[TB_SELECT];
+			}
+		}
 		private string _OrderBy;
 		public string OrderBy
 		{

@@ -134,7 +134,7 @@ Friend Class clsAccessDAL
             Try
                 strSQL = p_DataPara.CommandText
                 strSQL = Me.FormatSQL(strSQL)
-                Dim MyCommand As New OleDb.OleDbDataAdapter(p_DataPara.CommandText, Connection)
+                Dim MyCommand As New OleDb.OleDbDataAdapter(p_DataPara.CommandText, CType(Connection, OleDb.OleDbConnection))
                 With MyCommand
                     .SelectCommand.CommandType = System.Data.CommandType.Text
                     .SelectCommand.CommandTimeout = Factory.CommandTimeOut
@@ -1253,7 +1253,7 @@ Friend Class clsAccessDAL
                 Return System.Data.SqlDbType.Image
             Case MyDBType.Int
                 Return System.Data.SqlDbType.Int
-            Case MyDBType.Decimal
+            Case MyDBType.Number
                 Return System.Data.SqlDbType.Decimal
             Case MyDBType.NVarChar
                 Return System.Data.SqlDbType.NVarChar

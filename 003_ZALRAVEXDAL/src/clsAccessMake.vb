@@ -161,9 +161,9 @@ Friend Class clsAccessMake
                         p_Value = "('" & p_Value.Replace(",", "','") & "')"
                     Case SQLOperator.Like
                         p_Value = "'%" & p_Value & "%'"
-                    Case SQLOperator.StartBy
+                    Case SQLOperator.LikeLeft
                         p_Value = "'" & p_Value & "%'"
-                    Case SQLOperator.EndBy
+                    Case SQLOperator.LikeRight
                         p_Value = "'%" & p_Value & "'"
                     Case Else
                         p_Value = "'" & p_Value & "'"
@@ -206,9 +206,9 @@ Friend Class clsAccessMake
                 sqlOpera = CType(.Item(intWhere).Item("Opera"), SQLOperator)
                 strOrg = Me.GetOperator(sqlOpera)
                 Select Case sqlOpera
-                    Case SQLOperator.LeftBracket, SQLOperator.RightBracket, _
-                    SQLOperator.Union, SQLOperator.Except, SQLOperator.Intersect
-                        If intWhere = 0 And (sqlOpera = SQLOperator.LeftBracket Or sqlOpera = SQLOperator.Intersect) Then
+                    Case SQLOperator.And, SQLOperator.Or, _
+                    SQLOperator.Not, SQLOperator.BracketLeft, SQLOperator.BracketRight
+                        If intWhere = 0 And (sqlOpera = SQLOperator.And Or sqlOpera = SQLOperator.Or) Then
                         Else
                             strWhere.Append(" " & strOrg)
                         End If
@@ -232,8 +232,8 @@ Friend Class clsAccessMake
                             strValue2 = Me.GetWhereValue(sqlOpera, oleType, strValue2)
                             Select Case sqlOpera
                                 Case SQLOperator.Equal, SQLOperator.NotEqual, _
-                                            SQLOperator.GreaterThen, SQLOperator.GreaterThanOrEqualTo, _
-                                            SQLOperator.LessThan, SQLOperator.LessThanOrEqualTo
+                                            SQLOperator.Over, SQLOperator.OverEqual, _
+                                            SQLOperator.Under, SQLOperator.UnderEqual
                                     ' Comparisons on date types use the raw Value1, not the
                                     ' formatted one, because FormatFieldAndValueByDatetimeValue
                                     ' does its own quoting and may also wrap the field.

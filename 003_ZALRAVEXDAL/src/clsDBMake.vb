@@ -167,21 +167,21 @@ Friend MustInherit Class clsDBMake
 				Return "in"
 			Case SQLOperator.NotIn
 				Return "not in"
-			Case SQLOperator.LeftLike
+			Case SQLOperator.LikeLeft
 				Return "like"
-			Case SQLOperator.RightLike
+			Case SQLOperator.LikeRight
 				Return "like"
-			Case SQLOperator.SomeLike
+			Case SQLOperator.Like
 				Return "like"
-			Case SQLOperator.EqualNotPara
+			Case SQLOperator.Equal
 				Return "="
-			Case SQLOperator.GreaterThan
+			Case SQLOperator.Over
 				Return ">"
-			Case SQLOperator.GreaterThanOrEqual
+			Case SQLOperator.OverEqual
 				Return ">="
-			Case SQLOperator.LessThan
+			Case SQLOperator.Under
 				Return "<"
-			Case SQLOperator.LessThanOrEqual
+			Case SQLOperator.UnderEqual
 				Return "<="
 			Case SQLOperator.NotEqual
 				Return "<>"
@@ -191,9 +191,9 @@ Friend MustInherit Class clsDBMake
 				Return "or"
 			Case SQLOperator.Not
 				Return "not"
-			Case SQLOperator.LeftBracket
+			Case SQLOperator.BracketLeft
 				Return "("
-			Case SQLOperator.RightBracket
+			Case SQLOperator.BracketRight
 				Return ")"
 		End Select
 		Return Nothing
@@ -601,10 +601,10 @@ Friend MustInherit Class clsDBMake
 				sb.Append(GetFieldFullName(l_FieldName(0), p_FromData))
 				If l_FieldName.Length > 1 Then
 					If l_FieldName(1).Trim <> "" Then
-						If (l_FieldName(1) = OrderBy.Descending.ToString) Or (l_FieldName(1) = CInt(OrderBy.Descending).ToString) Then
-							l_Order = OrderBy.Descending
+						If (l_FieldName(1) = OrderBy.DESC.ToString) Or (l_FieldName(1) = CInt(OrderBy.DESC).ToString) Then
+							l_Order = OrderBy.DESC
 						Else
-							l_Order = OrderBy.Ascending
+							l_Order = OrderBy.ASC
 						End If
 						sb.Append(" " + l_Order.ToString)
 					End If

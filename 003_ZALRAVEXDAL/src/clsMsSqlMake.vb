@@ -72,20 +72,20 @@ Class clsMsSqlMake
         If IsDBStringType(p_Type) Then
             p_Value = p_Value.Replace("'", "''")
             Select Case p_Operator
-                Case SQLOperator.OP_In, SQLOperator.OP_NotIn
+                Case SQLOperator.In, SQLOperator.NotIn
                     p_Value = "('" & p_Value.Replace(",", "','") & "')"
-                Case SQLOperator.OP_Contain '记录列表查询
+                Case SQLOperator.Like '记录列表查询
                     p_Value = "'%" & p_Value & "%'"
-                Case SQLOperator.OP_Like
+                Case SQLOperator.LikeLeft
                     p_Value = "'" & p_Value & "%'"
-                Case SQLOperator.OP_Start
+                Case SQLOperator.LikeRight
                     p_Value = "'%" & p_Value & "'"
                 Case Else
                     p_Value = "'" & p_Value & "'"
             End Select
         Else
             Select Case p_Operator
-                Case SQLOperator.OP_In, SQLOperator.OP_NotIn
+                Case SQLOperator.In, SQLOperator.NotIn
                     Dim l_Items As String() = p_Value.Split(","c)
                     Dim k As Integer
                     For k = 0 To l_Items.Length - 1
@@ -122,8 +122,8 @@ Class clsMsSqlMake
             l_Operator = CInt(l_DataView(i).Item("Opera"))
             l_Opera = GetOperator(l_Operator)
             Select Case l_Operator
-                Case SQLOperator.OP_And, SQLOperator.OP_Or, SQLOperator.OP_Not, SQLOperator.OP_LeftBracket, SQLOperator.OP_RightBracket
-                    If i = 0 And (l_Operator = SQLOperator.OP_And Or l_Operator = SQLOperator.OP_Or) Then
+                Case SQLOperator.And, SQLOperator.Or, SQLOperator.Not, SQLOperator.BracketLeft, SQLOperator.BracketRight
+                    If i = 0 And (l_Operator = SQLOperator.And Or l_Operator = SQLOperator.Or) Then
                     Else
                         l_ResultsSql.Append(" " & l_Opera)
                     End If
@@ -147,9 +147,9 @@ Class clsMsSqlMake
                     l_ValueB = Me.GetWhereValue(l_Operator, l_FieldType, l_ValueB)
 
                     Select Case l_Operator
-                        Case SQLOperator.OP_Between
+                        Case SQLOperator.Between
                             l_ResultsSql.Append(" (" & l_TableName & l_FieldName & " " & l_Opera & " " & l_ValueA & " And " & l_ValueB & ")")
-                        Case SQLOperator.OP_LessEqual, SQLOperator.OP_MoreEqual, SQLOperator.OP_NotEqual, SQLOperator.OP_Equal, SQLOperator.OP_MoreThan, SQLOperator.OP_LessThan
+                        Case SQLOperator.UnderEqual, SQLOperator.OverEqual, SQLOperator.NotEqual, SQLOperator.Equal, SQLOperator.Over, SQLOperator.Under
                             If l_FieldType = SqlDbType.DateTime Then
                                 Dim l_field As String = l_TableName & l_FieldName
                                 Dim l_value As String = l_DataView(i).Item("Value1").ToString.Replace("'", "''")

@@ -1209,13 +1209,13 @@ Friend Class clsMssqlDAL
 
     Private Function GetDBType(ByVal p_Type As MyDBType) As SqlDbType
         Select Case p_Type
-            Case MyDBType.Date
+            Case MyDBType.Datetime
                 Return SqlDbType.DateTime
             Case MyDBType.Image
                 Return SqlDbType.Image
             Case MyDBType.Int
                 Return SqlDbType.Int
-            Case MyDBType.Decimal
+            Case MyDBType.Number
                 Return SqlDbType.Decimal
             Case MyDBType.nVarChar
                 Return SqlDbType.NVarChar

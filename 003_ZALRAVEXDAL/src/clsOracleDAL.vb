@@ -970,15 +970,15 @@ Friend Class clsOracleDAL
     End Function
     Private Function GetDBType(ByVal p_Type As MyDBType) As OracleClient.OracleType
         Select Case p_Type
-            Case MyDBType.DBTimeStamp
+            Case MyDBType.Datetime
                 Return OracleClient.OracleType.DateTime
-            Case MyDBType.Byte
+            Case MyDBType.Image
                 Return OracleClient.OracleType.BFile
             Case MyDBType.Int
                 Return OracleClient.OracleType.Int32
             Case MyDBType.Number
                 Return OracleClient.OracleType.Float
-            Case MyDBType.Char
+            Case MyDBType.Nvarchar
                 Return OracleClient.OracleType.NVarChar
             Case MyDBType.VarChar
                 Return OracleClient.OracleType.VarChar

@@ -98,11 +98,11 @@ Friend Class clsOracleMake
             Select Case p_Operator
                 Case SQLOperator.In, SQLOperator.NotIn
                     p_Value = "('" & p_Value.Replace(",", "','") & "')"
-                Case SQLOperator.Contains
+                Case SQLOperator.Like
                     p_Value = "'%" & p_Value & "%'"
-                Case SQLOperator.StartWith
+                Case SQLOperator.LikeLeft
                     p_Value = "'" & p_Value & "%'"
-                Case SQLOperator.EndWith
+                Case SQLOperator.LikeRight
                     p_Value = "'%" & p_Value & "'"
                 Case Else
                     p_Value = "'" & p_Value & "'"
@@ -145,10 +145,10 @@ Friend Class clsOracleMake
 
 
             Select Case l_Opera
-                Case SQLOperator.LeftComma, SQLOperator.LeftParentheses, SQLOperator.Not, _
-                SQLOperator.RightComma, SQLOperator.RightParentheses
+                Case SQLOperator.And, SQLOperator.Or, SQLOperator.Not, _
+                SQLOperator.BracketLeft, SQLOperator.BracketRight
                     '操作符(,(,),)不含数据
-                    If l_Index = 0 And (l_Opera = SQLOperator.LeftComma Or l_Opera = SQLOperator.LeftParentheses) Then
+                    If l_Index = 0 And (l_Opera = SQLOperator.And Or l_Opera = SQLOperator.Or) Then
                         '不进行任何处理
                     Else
                         l_sql.Append(" " & l_sqlOpera)
@@ -169,9 +169,9 @@ Friend Class clsOracleMake
                         l_Value2 = GetWhereValue(l_Opera, l_SQLFieldType, l_Value2)
 
                         Select Case l_Opera
-                            Case SQLOperator.IsBetween
+                            Case SQLOperator.Between
                                 l_sql.Append(" (" & l_TableName & l_SQLField & " " & l_sqlOpera & " " & l_Value1 & " And " & l_Value2 & ")")
-                            Case SQLOperator.Equal, SQLOperator.NotEqual, SQLOperator.MoreThan, SQLOperator.MoreOrEqual, SQLOperator.LessThan, SQLOperator.LessOrEqual
+                            Case SQLOperator.Equal, SQLOperator.NotEqual, SQLOperator.Over, SQLOperator.OverEqual, SQLOperator.Under, SQLOperator.UnderEqual
                                 If l_SQLFieldType = OracleClient.OracleType.DateTime Then
                                     Dim l_Name As String = l_TableName & l_SQLField
                                     Dim l_Value As String = lp_DataCol(l_Index)("Value1").ToString

@@ -1,0 +1,138 @@
+' Stand-in for the database server: the SQL Server client classes the DAL uses, running its
+' commands on SQLite through the shared part in StandInDatabase.vb. SqlDbType stays System.Data's.
+
+Namespace Global.System.Data.SqlClient
+
+    Public Class SqlConnection
+        Inherits DatabaseStandIn.StandInConnection
+
+        Public Sub New(ByVal p_ConnectionString As String)
+            MyBase.New(p_ConnectionString)
+        End Sub
+
+        Protected Overrides Function FunctionTypes() As Type()
+            Return {GetType(DatabaseStandIn.GetdateFunction), GetType(DatabaseStandIn.CharindexFunction)}
+        End Function
+
+        ' Parameters are named with their @ in the text.
+        Friend Overrides Function PlaceholderOf(ByVal p_Name As String) As String
+            Return p_Name
+        End Function
+
+        Protected Overrides Function NewTransaction() As DatabaseStandIn.StandInTransaction
+            Return New SqlTransaction
+        End Function
+    End Class
+
+    Public Class SqlTransaction
+        Inherits DatabaseStandIn.StandInTransaction
+    End Class
+
+    Public Class SqlParameter
+        Inherits DatabaseStandIn.StandInParameter
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal p_Name As String, ByVal p_Type As SqlDbType)
+            ParameterName = p_Name
+            SqlDbType = p_Type
+        End Sub
+
+        Public Sub New(ByVal p_Name As String, ByVal p_Type As SqlDbType, ByVal p_Size As Integer, ByVal p_SourceColumn As String)
+            Me.New(p_Name, p_Type)
+            Size = p_Size
+            SourceColumn = p_SourceColumn
+        End Sub
+
+        Public Sub New(ByVal p_Name As String, ByVal p_Type As SqlDbType, ByVal p_Size As Integer, ByVal p_Direction As ParameterDirection, ByVal p_IsNullable As Boolean, _
+                       ByVal p_Precision As Byte, ByVal p_Scale As Byte, ByVal p_SourceColumn As String, ByVal p_Version As DataRowVersion, ByVal p_Value As Object)
+            SqlDbType = p_Type
+            Init(p_Name, p_Size, p_Direction, p_IsNullable, p_SourceColumn, p_Version, p_Value)
+        End Sub
+
+        Public Property SqlDbType() As SqlDbType = SqlDbType.NVarChar
+    End Class
+
+    Public Class SqlParameterCollection
+        Inherits DatabaseStandIn.StandInParameterCollection(Of SqlParameter)
+    End Class
+
+    Public Class SqlCommand
+        Inherits DatabaseStandIn.StandInCommand
+
+        Private ReadOnly v_Parameters As New SqlParameterCollection
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal p_Text As String)
+            CommandText = p_Text
+        End Sub
+
+        Public Sub New(ByVal p_Text As String, ByVal p_Connection As SqlConnection)
+            CommandText = p_Text
+            Connection = p_Connection
+        End Sub
+
+        Public Shadows ReadOnly Property Parameters() As SqlParameterCollection
+            Get
+                Return v_Parameters
+            End Get
+        End Property
+
+        Protected Overrides ReadOnly Property DbParameterCollection() As DbParameterCollection
+            Get
+                Return v_Parameters
+            End Get
+        End Property
+    End Class
+
+    Public Class SqlDataAdapter
+        Inherits DbDataAdapter
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal p_Text As String, ByVal p_Connection As SqlConnection)
+            SelectCommand = New SqlCommand(p_Text, p_Connection)
+        End Sub
+
+        Public Shadows Property SelectCommand() As SqlCommand
+            Get
+                Return CType(MyBase.SelectCommand, SqlCommand)
+            End Get
+            Set(ByVal value As SqlCommand)
+                MyBase.SelectCommand = value
+            End Set
+        End Property
+
+        Public Shadows Property InsertCommand() As SqlCommand
+            Get
+                Return CType(MyBase.InsertCommand, SqlCommand)
+            End Get
+            Set(ByVal value As SqlCommand)
+                MyBase.InsertCommand = value
+            End Set
+        End Property
+
+        Public Shadows Property UpdateCommand() As SqlCommand
+            Get
+                Return CType(MyBase.UpdateCommand, SqlCommand)
+            End Get
+            Set(ByVal value As SqlCommand)
+                MyBase.UpdateCommand = value
+            End Set
+        End Property
+
+        Public Shadows Property DeleteCommand() As SqlCommand
+            Get
+                Return CType(MyBase.DeleteCommand, SqlCommand)
+            End Get
+            Set(ByVal value As SqlCommand)
+                MyBase.DeleteCommand = value
+            End Set
+        End Property
+    End Class
+
+End Namespace

@@ -54,14 +54,8 @@ Namespace Global.System.Data.SqlClient
         Public Property SqlDbType() As SqlDbType = SqlDbType.NVarChar
     End Class
 
-    Public Class SqlParameterCollection
-        Inherits DatabaseStandIn.StandInParameterCollection(Of SqlParameter)
-    End Class
-
     Public Class SqlCommand
-        Inherits DatabaseStandIn.StandInCommand
-
-        Private ReadOnly v_Parameters As New SqlParameterCollection
+        Inherits DatabaseStandIn.StandInCommand(Of SqlParameter)
 
         Public Sub New()
         End Sub
@@ -74,22 +68,10 @@ Namespace Global.System.Data.SqlClient
             CommandText = p_Text
             Connection = p_Connection
         End Sub
-
-        Public Shadows ReadOnly Property Parameters() As SqlParameterCollection
-            Get
-                Return v_Parameters
-            End Get
-        End Property
-
-        Protected Overrides ReadOnly Property DbParameterCollection() As DbParameterCollection
-            Get
-                Return v_Parameters
-            End Get
-        End Property
     End Class
 
     Public Class SqlDataAdapter
-        Inherits DbDataAdapter
+        Inherits DatabaseStandIn.StandInDataAdapter(Of SqlCommand)
 
         Public Sub New()
         End Sub
@@ -97,42 +79,6 @@ Namespace Global.System.Data.SqlClient
         Public Sub New(ByVal p_Text As String, ByVal p_Connection As SqlConnection)
             SelectCommand = New SqlCommand(p_Text, p_Connection)
         End Sub
-
-        Public Shadows Property SelectCommand() As SqlCommand
-            Get
-                Return CType(MyBase.SelectCommand, SqlCommand)
-            End Get
-            Set(ByVal value As SqlCommand)
-                MyBase.SelectCommand = value
-            End Set
-        End Property
-
-        Public Shadows Property InsertCommand() As SqlCommand
-            Get
-                Return CType(MyBase.InsertCommand, SqlCommand)
-            End Get
-            Set(ByVal value As SqlCommand)
-                MyBase.InsertCommand = value
-            End Set
-        End Property
-
-        Public Shadows Property UpdateCommand() As SqlCommand
-            Get
-                Return CType(MyBase.UpdateCommand, SqlCommand)
-            End Get
-            Set(ByVal value As SqlCommand)
-                MyBase.UpdateCommand = value
-            End Set
-        End Property
-
-        Public Shadows Property DeleteCommand() As SqlCommand
-            Get
-                Return CType(MyBase.DeleteCommand, SqlCommand)
-            End Get
-            Set(ByVal value As SqlCommand)
-                MyBase.DeleteCommand = value
-            End Set
-        End Property
     End Class
 
 End Namespace

@@ -536,6 +536,69 @@ Namespace Global.DatabaseStandIn
         End Function
     End Class
 
+    ''' <summary>A client's command, with its parameters typed as the client's own.</summary>
+    Public MustInherit Class StandInCommand(Of TParameter As {StandInParameter, New})
+        Inherits StandInCommand
+
+        Private ReadOnly v_Parameters As New StandInParameterCollection(Of TParameter)
+
+        Public Shadows ReadOnly Property Parameters() As StandInParameterCollection(Of TParameter)
+            Get
+                Return v_Parameters
+            End Get
+        End Property
+
+        Protected Overrides ReadOnly Property DbParameterCollection() As DbParameterCollection
+            Get
+                Return v_Parameters
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' A client's adapter: DbDataAdapter's own Fill and Update, with the commands typed as the
+    ''' client's own.
+    ''' </summary>
+    Public MustInherit Class StandInDataAdapter(Of TCommand As DbCommand)
+        Inherits DbDataAdapter
+
+        Public Shadows Property SelectCommand() As TCommand
+            Get
+                Return CType(MyBase.SelectCommand, TCommand)
+            End Get
+            Set(ByVal value As TCommand)
+                MyBase.SelectCommand = value
+            End Set
+        End Property
+
+        Public Shadows Property InsertCommand() As TCommand
+            Get
+                Return CType(MyBase.InsertCommand, TCommand)
+            End Get
+            Set(ByVal value As TCommand)
+                MyBase.InsertCommand = value
+            End Set
+        End Property
+
+        Public Shadows Property UpdateCommand() As TCommand
+            Get
+                Return CType(MyBase.UpdateCommand, TCommand)
+            End Get
+            Set(ByVal value As TCommand)
+                MyBase.UpdateCommand = value
+            End Set
+        End Property
+
+        Public Shadows Property DeleteCommand() As TCommand
+            Get
+                Return CType(MyBase.DeleteCommand, TCommand)
+            End Get
+            Set(ByVal value As TCommand)
+                MyBase.DeleteCommand = value
+            End Set
+        End Property
+    End Class
+
     ''' <summary>
     ''' The text rules: statement splitting, placeholders, and the rewrites of what the servers
     ''' accept and SQLite does not, for the forms the DAL writes.

@@ -487,7 +487,6 @@ Friend Class clsAccessDAL
         Try
             'NOTE:20060814 Add:先加上DataSet,再加上DataTable
             Dim MyReturnData As New clsData
-            p_ReturnTable = New DataTable
             p_ReturnTable.TableName = p_TableName
             MyReturnData.Tables.Add(p_ReturnTable)
             MyReturnData.ClassName = p_ClassName
@@ -948,6 +947,10 @@ Friend Class clsAccessDAL
     '''		2003-7-20 20:44:30	Create
     '''</history>
     Public Sub BeginTrans() Implements iDAL.BeginTrans
+        If Me.v_Trans Is Nothing Then
+            BeginConnection()
+            Me.v_Trans = CType(Me.Connection, OleDb.OleDbConnection).BeginTransaction()
+        End If
     End Sub
 
     ''' <summary>
@@ -957,6 +960,11 @@ Friend Class clsAccessDAL
     '''		2003-7-20 20:44:45	Create
     '''</history>
     Public Sub CommitTrans() Implements iDAL.CommitTrans
+        If Not (Me.v_Trans Is Nothing) Then
+            Me.v_Trans.Commit()
+            Me.v_Trans.Dispose()
+            Me.v_Trans = Nothing
+        End If
         Me.CloseConnection()
     End Sub
 
@@ -967,6 +975,11 @@ Friend Class clsAccessDAL
     '''		2003-7-20 20:44:58	Create
     '''</history>
     Public Sub RollbackTrans() Implements iDAL.RollbackTrans
+        If Not (Me.v_Trans Is Nothing) Then
+            Me.v_Trans.Rollback()
+            Me.v_Trans.Dispose()
+            Me.v_Trans = Nothing
+        End If
         Me.CloseConnection()
     End Sub
     ''' <summary>

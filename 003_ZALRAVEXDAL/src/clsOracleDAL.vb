@@ -384,7 +384,7 @@ Friend Class clsOracleDAL
         Return strSQL
     End Function
     ''' <summary>
-    ''' Builds a temporary clsData holding one new table named p_TableName. The class name is used
+    ''' Builds a temporary clsData holding p_ReturnTable, renamed p_TableName. The class name is used
     ''' only for the metadata lookup. p_Where must not be Nothing, because it is dereferenced
     ''' without a check.
     ''' </summary>
@@ -393,7 +393,6 @@ Friend Class clsOracleDAL
         Try
 
             Dim tTempData As New clsData
-            p_ReturnTable = New DataTable
             p_ReturnTable.TableName = p_TableName
             tTempData.Tables.Add(p_ReturnTable)
             tTempData.ClassName = p_ClassName               '设置返回data的ClassName

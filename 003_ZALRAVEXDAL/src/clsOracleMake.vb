@@ -246,7 +246,7 @@ Friend Class clsOracleMake
         Dim l_ret As New System.Data.OracleClient.OracleCommand
         l_Data = New DataView(p_FromData.Tables("zdDDClassInfo"))
 
-        l_Data.RowFilter = "LinkTableName is null AND IsIdentity=" _
+        l_Data.RowFilter = "IsNull(LinkTableName,'')='' AND IsIdentity=" _
         & YesNo.No & " AND " _
         & "FieldName<>'" & Me.GetTimeStampField(p_FromData) & "' AND " _
         & "FieldName<>'" & CreateDTFieldName & "'"
@@ -313,7 +313,7 @@ Friend Class clsOracleMake
         Dim l_ParaName As String = ""
         Dim l_ret As New System.Data.OracleClient.OracleCommand
         l_Data = New DataView(p_FromData.Tables("zdDDClassInfo"))
-        l_Data.RowFilter = "LinkTableName is null AND IsIdentity=" & YesNo.No _
+        l_Data.RowFilter = "IsNull(LinkTableName,'')='' AND IsIdentity=" & YesNo.No _
         & " AND " _
         & "FieldName<>'" & Me.GetTimeStampField(p_FromData) & "' AND " _
         & "FieldName<>'" & UpdateDTFieldName & "' AND " _

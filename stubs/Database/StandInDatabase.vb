@@ -414,9 +414,10 @@ Namespace Global.DatabaseStandIn
             Dim l_IsProcedure As Boolean = (CommandType = CommandType.StoredProcedure)
             Dim l_Text As String = If(l_IsProcedure, ProcedureBody(), v_Text)
             Dim l_Changed As Integer = 0
+            Dim l_Position As Integer = 0
             For Each l_Statement As String In StandInText.Split(l_Text)
                 For Each l_Sql As String In StandInText.Rewrite(l_Statement)
-                    Using l_Command As SqliteCommand = Bind(l_Sql)
+                    Using l_Command As SqliteCommand = Bind(l_Sql, l_Position)
                         Using l_Reader As SqliteDataReader = l_Command.ExecuteReader()
                             If l_Reader.FieldCount = 0 Then
                                 l_Changed += Math.Max(l_Reader.RecordsAffected, 0)
@@ -445,9 +446,9 @@ Namespace Global.DatabaseStandIn
 
         ''' <summary>
         ''' Binds the command's parameters to the placeholders of p_Sql: by name, or in order where
-        ''' the server binds by position.
+        ''' the server binds by position, p_Position counting on across the statements of the text.
         ''' </summary>
-        Private Function Bind(ByVal p_Sql As String) As SqliteCommand
+        Private Function Bind(ByVal p_Sql As String, ByRef p_Position As Integer) As SqliteCommand
             Dim l_Places As List(Of String) = StandInText.Placeholders(p_Sql)
             Dim l_Command As New SqliteCommand(p_Sql, v_Connection.Inner)
             If v_Transaction IsNot Nothing Then l_Command.Transaction = v_Transaction.Inner
@@ -457,8 +458,10 @@ Namespace Global.DatabaseStandIn
             Next
             If v_Connection.PlaceholderOf("") Is Nothing Then
                 l_Command.CommandText = StandInText.Positional(p_Sql)
-                For i As Integer = 0 To Math.Min(l_Places.Count, l_Parameters.Count) - 1
-                    l_Command.Parameters.Add(New SqliteParameter(CStr(Nothing), ValueOf(l_Parameters(i))))
+                For Each l_Place As String In l_Places
+                    If p_Position >= l_Parameters.Count Then Throw New InvalidOperationException("No value given for one or more required parameters.")
+                    l_Command.Parameters.Add(New SqliteParameter(CStr(Nothing), ValueOf(l_Parameters(p_Position))))
+                    p_Position += 1
                 Next
             Else
                 For Each l_Place As String In l_Places
@@ -715,13 +718,48 @@ Namespace Global.DatabaseStandIn
         End Function
     End Class
 
+    ''' <summary>
+    ''' Dates as the functions take and give them: SQLite holds them as text.
+    ''' </summary>
+    Friend NotInheritable Class StandInDates
+
+        Public Shared Function ToDate(ByVal p_Value As Object) As Date
+            If TypeOf p_Value Is Date Then Return CDate(p_Value)
+            Return Date.Parse(CStr(p_Value), Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        Public Shared Function ToText(ByVal p_Date As Date) As String
+            Return p_Date.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
+        End Function
+
+        ''' <summary>An Oracle date format (any case) as a .NET one: 'yyyy-MM-dd hh24:mi:ss'.</summary>
+        Public Shared Function OracleFormat(ByVal p_Format As String) As String
+            Return Translate(p_Format, "hh24", "HH", "yyyy", "yyyy", "mm", "MM", "dd", "dd", "hh", "hh", "mi", "mm", "ss", "ss")
+        End Function
+
+        ''' <summary>An Access date format (any case) as a .NET one: 'yyyy-mm-dd hh:nn:ss'.</summary>
+        Public Shared Function AccessFormat(ByVal p_Format As String) As String
+            Return Translate(p_Format, "yyyy", "yyyy", "mm", "MM", "dd", "dd", "hh", "HH", "nn", "mm", "ss", "ss")
+        End Function
+
+        Private Shared Function Translate(ByVal p_Format As String, ByVal ParamArray p_Pairs() As String) As String
+            Dim l_Map As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+            Dim l_Pattern As New List(Of String)
+            For i As Integer = 0 To p_Pairs.Length - 1 Step 2
+                l_Map(p_Pairs(i)) = p_Pairs(i + 1)
+                l_Pattern.Add(p_Pairs(i))
+            Next
+            Return Regex.Replace(p_Format, String.Join("|", l_Pattern), Function(m) l_Map(m.Value), RegexOptions.IgnoreCase)
+        End Function
+    End Class
+
 #Region "Functions"
     ''' <summary>Getdate(): the current time.</summary>
     <SqliteFunction(Name:="Getdate", Arguments:=0, FuncType:=FunctionType.Scalar)>
     Public Class GetdateFunction
         Inherits SqliteFunction
         Public Overrides Function Invoke(ByVal args() As Object) As Object
-            Return Now.ToString("yyyy-MM-dd HH:mm:ss.fff")
+            Return StandInDates.ToText(Now)
         End Function
     End Class
 

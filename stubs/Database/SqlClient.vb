@@ -19,6 +19,12 @@ Namespace Global.System.Data.SqlClient
             Return p_Name
         End Function
 
+        ' timestamp is SQL Server's row version, binary, where SQLite's driver reads a date.
+        Friend Overrides Function DeclaredType(ByVal p_Declared As String) As Type
+            If String.Equals(p_Declared, "timestamp", StringComparison.OrdinalIgnoreCase) Then Return GetType(Byte())
+            Return Nothing
+        End Function
+
         Protected Overrides Function NewTransaction() As DatabaseStandIn.StandInTransaction
             Return New SqlTransaction
         End Function

@@ -29,6 +29,14 @@ Namespace Global.DatabaseStandIn
         ''' </summary>
         Friend MustOverride Function PlaceholderOf(ByVal p_Name As String) As String
 
+        ''' <summary>
+        ''' The type of a column of nulls declared p_Declared, where this server's meaning of the
+        ''' declaration differs from SQLite's driver; Nothing leaves it to the driver.
+        ''' </summary>
+        Friend Overridable Function DeclaredType(ByVal p_Declared As String) As Type
+            Return Nothing
+        End Function
+
         Friend ReadOnly Property Inner() As SqliteConnection
             Get
                 Return v_Inner
@@ -501,9 +509,10 @@ Namespace Global.DatabaseStandIn
         End Function
 
         ''' <summary>
-        ''' Reads one result set; repeated column names get 1, 2, ... as the adapter would give them.
+        ''' Reads one result set; repeated column names get 1, 2, ... as the adapter would give them,
+        ''' and each column the type of its values.
         ''' </summary>
-        Private Shared Function ReadTable(ByVal p_Reader As SqliteDataReader) As DataTable
+        Private Function ReadTable(ByVal p_Reader As SqliteDataReader) As DataTable
             Dim l_Rows As New List(Of Object())
             While p_Reader.Read()
                 Dim l_Values(p_Reader.FieldCount - 1) As Object
@@ -529,7 +538,7 @@ Namespace Global.DatabaseStandIn
                         End If
                     End If
                 Next
-                If l_Type Is Nothing Then l_Type = p_Reader.GetFieldType(i)
+                If l_Type Is Nothing Then l_Type = If(v_Connection.DeclaredType(p_Reader.GetDataTypeName(i)), p_Reader.GetFieldType(i))
                 l_Table.Columns.Add(l_Unique, l_Type)
             Next
             For Each l_Values As Object() In l_Rows

@@ -457,7 +457,8 @@ Namespace Global.DatabaseStandIn
         ''' the server binds by position, p_Position counting on across the statements of the text.
         ''' </summary>
         Private Function Bind(ByVal p_Sql As String, ByRef p_Position As Integer) As SqliteCommand
-            Dim l_Places As List(Of String) = StandInText.Placeholders(p_Sql)
+            Dim l_Positional As String = Nothing
+            Dim l_Places As List(Of String) = StandInText.Placeholders(p_Sql, l_Positional)
             Dim l_Command As New SqliteCommand(p_Sql, v_Connection.Inner)
             If v_Transaction IsNot Nothing Then l_Command.Transaction = v_Transaction.Inner
             Dim l_Parameters As New List(Of StandInParameter)
@@ -465,7 +466,7 @@ Namespace Global.DatabaseStandIn
                 If Not l_Parameter.MarksResultSet Then l_Parameters.Add(l_Parameter)
             Next
             If v_Connection.PlaceholderOf("") Is Nothing Then
-                l_Command.CommandText = StandInText.Positional(p_Sql)
+                l_Command.CommandText = l_Positional
                 For Each l_Place As String In l_Places
                     If p_Position >= l_Parameters.Count Then Throw New InvalidOperationException("No value given for one or more required parameters.")
                     l_Command.Parameters.Add(New SqliteParameter(CStr(Nothing), ValueOf(l_Parameters(p_Position))))
@@ -656,31 +657,24 @@ Namespace Global.DatabaseStandIn
             Return l_List
         End Function
 
-        ''' <summary>The placeholders of p_Sql in order: "?", or a name after @ or :.</summary>
-        Public Shared Function Placeholders(ByVal p_Sql As String) As List(Of String)
+        ''' <summary>
+        ''' The placeholders of p_Sql in order: "?", or a name after @ or :. p_Positional gets the
+        ''' text with every placeholder as a plain "?".
+        ''' </summary>
+        Public Shared Function Placeholders(ByVal p_Sql As String, ByRef p_Positional As String) As List(Of String)
             Dim l_List As New List(Of String)
-            Walk(p_Sql, Function(i)
-                            Dim l_Match As Match = Regex.Match(p_Sql.Substring(i), "^(\?|[@:]\w+)")
-                            If i > 0 AndAlso (Char.IsLetterOrDigit(p_Sql(i - 1)) OrElse p_Sql(i - 1) = ":"c) Then l_Match = Match.Empty
-                            If Not l_Match.Success Then Return i + 1
-                            l_List.Add(l_Match.Value)
-                            Return i + l_Match.Length
-                        End Function)
-            Return l_List
-        End Function
-
-        ''' <summary>Every placeholder of p_Sql as a plain "?".</summary>
-        Public Shared Function Positional(ByVal p_Sql As String) As String
             Dim l_Out As New Text.StringBuilder
             Dim l_Last As Integer = 0
             Walk(p_Sql, Function(i)
                             Dim l_Match As Match = Regex.Match(p_Sql.Substring(i), "^(\?|[@:]\w+)")
                             If Not l_Match.Success OrElse (i > 0 AndAlso (Char.IsLetterOrDigit(p_Sql(i - 1)) OrElse p_Sql(i - 1) = ":"c)) Then Return i + 1
+                            l_List.Add(l_Match.Value)
                             l_Out.Append(p_Sql, l_Last, i - l_Last).Append("?")
                             l_Last = i + l_Match.Length
                             Return l_Last
                         End Function)
-            Return l_Out.Append(p_Sql.Substring(l_Last)).ToString()
+            p_Positional = l_Out.Append(p_Sql.Substring(l_Last)).ToString()
+            Return l_List
         End Function
 
         ''' <summary>

@@ -89,10 +89,9 @@ Public Class QuariToTests
 
     <Fact>
     Public Sub TheProcedureWrappersSendEachParameterAndReadTheOutputsBack()
-        Dim v_Body As New clsParaPackage("create table StandInProcedure (ProcName varchar(100), Body text);" &
-            " insert into StandInProcedure values ('pr_Altevio_ChartByType', 'select @Type || @MemberID || @Parameter1 || @Parameter9 || @UserID || @WhereSQL as [@ReturnMsg], @ReturnValue + 1 as [@ReturnValue]')," &
-            " ('pr_Altevio_SearchByType', 'select @Type || @MemberID || @Parameter1 || @Parameter2 || @UserID || @WhereSQL as [@ReturnMsg], @ReturnValue + 2 as [@ReturnValue]')")
-        v_DAL.ExecSQLNonQuery(v_Body)
+        v_DAL.ExecSQLNonQuery(New clsParaPackage("create table StandInProcedure (ProcName varchar(100), Body text)"))
+        StoreProcedure("pr_Altevio_ChartByType", "select @Type || @MemberID || @Parameter1 || @Parameter9 || @UserID || @WhereSQL as [@ReturnMsg], @ReturnValue + 1 as [@ReturnValue]")
+        StoreProcedure("pr_Altevio_SearchByType", "select @Type || @MemberID || @Parameter1 || @Parameter2 || @UserID || @WhereSQL as [@ReturnMsg], @ReturnValue + 2 as [@ReturnValue]")
         Dim v_Chart As New QuariTo.pr_Altevio_ChartByType
         v_Chart.Para_Type = "T" : v_Chart.Para_MemberID = "M" : v_Chart.Para_Parameter1 = "1" : v_Chart.Para_Parameter9 = "9"
         v_Chart.Para_UserID = "U" : v_Chart.Para_WhereSQL = "W" : v_Chart.Para_ReturnValue = "40"
@@ -105,6 +104,12 @@ Public Class QuariToTests
 
         Assert.Equal({"TM19UW", "41"}, {v_Chart.Para_ReturnMsg, v_Chart.Para_ReturnValue})
         Assert.Equal({"TM12UW", "42"}, {v_Search.Para_ReturnMsg, v_Search.Para_ReturnValue})
+    End Sub
+
+    Private Sub StoreProcedure(ByVal p_Name As String, ByVal p_Body As String)
+        Dim v_Insert As New clsParaPackage("insert into StandInProcedure values (@ProcName, @Body)")
+        v_Insert.ParaList = {New clsPara With {.Name = "@ProcName", .Value = p_Name}, New clsPara With {.Name = "@Body", .Value = p_Body}}
+        v_DAL.ExecSQLNonQuery(v_Insert)
     End Sub
 
 End Class

@@ -256,8 +256,9 @@ Public Class DALJobTests
     Public Sub ExecProcedureReadsTheOutputBackAndMapsTheResultSet(ByVal p_Database As Database)
         Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
         Dim v_Total As clsPara = Para(p_Database, "Total", "21", ParameterDirection.InputOutput)
-        Dim v_Insert As New clsParaPackage("insert into StandInProcedure values ('" & If(p_Database = Database.ORACLE, Factory.OraclePackageName & ".", "") & "pr_Depts'," &
-            " 'select DeptName from tblDept where DeptID <> " & Place(p_Database, "Skip") & " order by DeptID; select " & Place(p_Database, "Total") & " * 2 as [" & v_Total.Name & "]')")
+        Dim v_Insert As New clsParaPackage("insert into StandInProcedure values (" & Place(p_Database, "ProcName") & ", " & Place(p_Database, "Body") & ")")
+        v_Insert.ParaList = {Para(p_Database, "ProcName", If(p_Database = Database.ORACLE, Factory.OraclePackageName & ".", "") & "pr_Depts"),
+            Para(p_Database, "Body", "select DeptName from tblDept where DeptID <> " & Place(p_Database, "Skip") & " order by DeptID; select " & Place(p_Database, "Total") & " * 2 as [" & v_Total.Name & "]")}
         v_DAL.ExecSQLNonQuery(v_Insert)
         Dim v_Proc As New clsProcedure
         v_Proc.ProcName = "PR_DEPTS"

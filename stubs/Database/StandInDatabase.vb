@@ -423,9 +423,13 @@ Namespace Global.DatabaseStandIn
             Dim l_Text As String = If(l_IsProcedure, ProcedureBody(), v_Text)
             Dim l_Changed As Integer = 0
             Dim l_Position As Integer = 0
+            Dim l_Parameters As New List(Of StandInParameter)
+            For Each l_Parameter As StandInParameter In Parameters
+                If Not l_Parameter.MarksResultSet Then l_Parameters.Add(l_Parameter)
+            Next
             For Each l_Statement As String In StandInText.Split(l_Text)
                 For Each l_Sql As String In StandInText.Rewrite(l_Statement)
-                    Using l_Command As SqliteCommand = Bind(l_Sql, l_Position)
+                    Using l_Command As SqliteCommand = Bind(l_Sql, l_Parameters, l_Position)
                         Using l_Reader As SqliteDataReader = l_Command.ExecuteReader()
                             If l_Reader.FieldCount = 0 Then
                                 l_Changed += Math.Max(l_Reader.RecordsAffected, 0)
@@ -441,8 +445,7 @@ Namespace Global.DatabaseStandIn
         End Function
 
         Private Function ProcedureBody() As String
-            Using l_Command As New SqliteCommand("select Body from StandInProcedure where ProcName = @ProcName collate nocase", v_Connection.Inner)
-                If v_Transaction IsNot Nothing Then l_Command.Transaction = v_Transaction.Inner
+            Using l_Command As SqliteCommand = NewInnerCommand("select Body from StandInProcedure where ProcName = @ProcName collate nocase")
                 l_Command.Parameters.Add(New SqliteParameter("@ProcName", v_Text))
                 Dim l_Body As Object = l_Command.ExecuteScalar()
                 If l_Body Is Nothing OrElse IsDBNull(l_Body) Then
@@ -453,28 +456,32 @@ Namespace Global.DatabaseStandIn
         End Function
 
         ''' <summary>
-        ''' Binds the command's parameters to the placeholders of p_Sql: by name, or in order where
-        ''' the server binds by position, p_Position counting on across the statements of the text.
+        ''' SQLite's command for p_Sql on this command's connection and transaction.
         ''' </summary>
-        Private Function Bind(ByVal p_Sql As String, ByRef p_Position As Integer) As SqliteCommand
-            Dim l_Positional As String = Nothing
-            Dim l_Places As List(Of String) = StandInText.Placeholders(p_Sql, l_Positional)
+        Private Function NewInnerCommand(ByVal p_Sql As String) As SqliteCommand
             Dim l_Command As New SqliteCommand(p_Sql, v_Connection.Inner)
             If v_Transaction IsNot Nothing Then l_Command.Transaction = v_Transaction.Inner
-            Dim l_Parameters As New List(Of StandInParameter)
-            For Each l_Parameter As StandInParameter In Parameters
-                If Not l_Parameter.MarksResultSet Then l_Parameters.Add(l_Parameter)
-            Next
+            Return l_Command
+        End Function
+
+        ''' <summary>
+        ''' Binds p_Parameters to the placeholders of p_Sql: by name, or in order where the server
+        ''' binds by position, p_Position counting on across the statements of the text.
+        ''' </summary>
+        Private Function Bind(ByVal p_Sql As String, ByVal p_Parameters As List(Of StandInParameter), ByRef p_Position As Integer) As SqliteCommand
+            Dim l_Positional As String = Nothing
+            Dim l_Places As List(Of String) = StandInText.Placeholders(p_Sql, l_Positional)
+            Dim l_Command As SqliteCommand = NewInnerCommand(p_Sql)
             If v_Connection.PlaceholderOf("") Is Nothing Then
                 l_Command.CommandText = l_Positional
                 For Each l_Place As String In l_Places
-                    If p_Position >= l_Parameters.Count Then Throw New InvalidOperationException("No value given for one or more required parameters.")
-                    l_Command.Parameters.Add(New SqliteParameter(CStr(Nothing), ValueOf(l_Parameters(p_Position))))
+                    If p_Position >= p_Parameters.Count Then Throw New InvalidOperationException("No value given for one or more required parameters.")
+                    l_Command.Parameters.Add(New SqliteParameter(CStr(Nothing), ValueOf(p_Parameters(p_Position))))
                     p_Position += 1
                 Next
             Else
                 For Each l_Place As String In l_Places
-                    Dim l_Found As StandInParameter = l_Parameters.Find(Function(p) String.Equals(v_Connection.PlaceholderOf(p.ParameterName), l_Place, StringComparison.OrdinalIgnoreCase))
+                    Dim l_Found As StandInParameter = p_Parameters.Find(Function(p) String.Equals(v_Connection.PlaceholderOf(p.ParameterName), l_Place, StringComparison.OrdinalIgnoreCase))
                     If l_Found Is Nothing Then Throw New InvalidOperationException("Must declare the variable '" & l_Place & "'.")
                     If Not l_Command.Parameters.Contains(l_Place) Then l_Command.Parameters.Add(New SqliteParameter(l_Place, ValueOf(l_Found)))
                 Next

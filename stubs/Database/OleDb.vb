@@ -22,6 +22,13 @@ Namespace Global.System.Data.OleDb
             Return Nothing
         End Function
 
+        ' Access compares text without case.
+        Friend Overrides ReadOnly Property ComparesWithoutCase() As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+
         Protected Overrides Function NewTransaction() As DatabaseStandIn.StandInTransaction
             Return New OleDbTransaction
         End Function

@@ -21,6 +21,13 @@ Namespace Global.System.Data.OracleClient
             Return ":" & p_Name.TrimStart(":"c)
         End Function
 
+        ' Oracle compares text with case.
+        Friend Overrides ReadOnly Property ComparesWithoutCase() As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
         Protected Overrides Function NewTransaction() As DatabaseStandIn.StandInTransaction
             Return New OracleTransaction
         End Function

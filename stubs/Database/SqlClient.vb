@@ -25,6 +25,13 @@ Namespace Global.System.Data.SqlClient
             Return Nothing
         End Function
 
+        ' SQL Server compares text without case.
+        Friend Overrides ReadOnly Property ComparesWithoutCase() As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+
         Protected Overrides Function NewTransaction() As DatabaseStandIn.StandInTransaction
             Return New SqlTransaction
         End Function

@@ -29,6 +29,9 @@ Namespace Global.DatabaseStandIn
         ''' </summary>
         Friend MustOverride Function PlaceholderOf(ByVal p_Name As String) As String
 
+        ''' <summary>True where this server compares text without case.</summary>
+        Friend MustOverride ReadOnly Property ComparesWithoutCase() As Boolean
+
         ''' <summary>
         ''' The type of a column of nulls declared p_Declared, where this server's meaning of the
         ''' declaration differs from SQLite's driver; Nothing leaves it to the driver.
@@ -428,7 +431,7 @@ Namespace Global.DatabaseStandIn
                 If Not l_Parameter.MarksResultSet Then l_Parameters.Add(l_Parameter)
             Next
             For Each l_Statement As String In StandInText.Split(l_Text)
-                For Each l_Sql As String In StandInText.Rewrite(l_Statement)
+                For Each l_Sql As String In StandInText.Rewrite(l_Statement, v_Connection)
                     Using l_Command As SqliteCommand = Bind(l_Sql, l_Parameters, l_Position)
                         Using l_Reader As SqliteDataReader = l_Command.ExecuteReader()
                             If l_Reader.FieldCount = 0 Then
@@ -687,7 +690,7 @@ Namespace Global.DatabaseStandIn
         ''' <summary>
         ''' The statement as SQLite runs it, followed by any statement it needs after it.
         ''' </summary>
-        Public Shared Function Rewrite(ByVal p_Sql As String) As List(Of String)
+        Public Shared Function Rewrite(ByVal p_Sql As String, ByVal p_Connection As StandInConnection) As List(Of String)
             Dim l_After As New List(Of String)
             Dim l_Sql As String = p_Sql.Trim()
             Dim l_Match As Match
@@ -721,6 +724,11 @@ Namespace Global.DatabaseStandIn
                             l_Table & ") Where rowid = New.rowid; End")
                         Return l_Column & m.Groups(2).Value
                     End Function, OPTS)
+
+                ' Text columns compare without case where the server does
+                If p_Connection.ComparesWithoutCase Then
+                    l_Sql = Regex.Replace(l_Sql, "(?<=[(,]\s*[\w\[\]]+\s+)\w*(?:char|text|clob|memo)\w*(?:\s*\(\s*(?:\d+|max)\s*\))?", "$0 Collate NoCase", OPTS)
+                End If
             End If
 
             l_After.Insert(0, l_Sql)

@@ -15,14 +15,14 @@ Public Class DALJobTests
         Dim v_Where As New clsWhere
         v_Where.AddRow(SQLOperator.Over, "Amount", "6")
         v_Where.AddOr()
-        v_Where.AddRow(SQLOperator.Equal, "DeptName", "plant")
+        v_Where.AddRow(SQLOperator.Equal, "DeptName", "Plant")
         v_Where.OrderBy = "Amount DESC"
         v_Where.TopNum = 2
 
         v_DAL.LoadData(v_Where, v_Data)
 
         Assert.Equal({"a2", "a1"}, OrderNos(v_Data.Tables("tblOrder")))
-        Assert.Equal("sales", v_Data.Tables(0).Rows(0)("DeptName"))
+        Assert.Equal("Sales", v_Data.Tables(0).Rows(0)("DeptName"))
     End Sub
 
     <Fact>
@@ -86,7 +86,7 @@ Public Class DALJobTests
     Public Sub GetRowCountPutsTheCountInReturnValue(ByVal p_Database As Database)
         Dim v_Data As clsData = NewOrders("OrderNo")
         Dim v_Where As New clsWhere
-        v_Where.AddRow(SQLOperator.LikeLeft, "DeptName", "sal")
+        v_Where.AddRow(SQLOperator.LikeLeft, "DeptName", "Sal")
 
         NewOrdersDatabase(p_Database).GetRowCount(v_Where, v_Data)
 
@@ -94,13 +94,13 @@ Public Class DALJobTests
     End Sub
 
     <Theory>
-    <InlineData(Database.MSSQL, " tblOrder.Amount in (5,10) and tblDept.DeptName = 'sales' and convert(varchar,cast(tblOrder.OrderDT as datetime),111) = convert(varchar,cast('2024-01-05' as datetime),111)")>
-    <InlineData(Database.ORACLE, " tblOrder.Amount in (5,10) and tblDept.DeptName = 'sales' and to_Char(tblOrder.OrderDT,'yyyy-MM-dd') = '2024-01-05'")>
-    <InlineData(Database.ACCESS, " tblOrder.Amount in (5,10) and tblDept.DeptName = CStr('sales') and format(tblOrder.OrderDT,'yyyy-MM-dd')   = '2024-01-05'")>
+    <InlineData(Database.MSSQL, " tblOrder.Amount in (5,10) and tblDept.DeptName = 'Sales' and convert(varchar,cast(tblOrder.OrderDT as datetime),111) = convert(varchar,cast('2024-01-05' as datetime),111)")>
+    <InlineData(Database.ORACLE, " tblOrder.Amount in (5,10) and tblDept.DeptName = 'Sales' and to_Char(tblOrder.OrderDT,'yyyy-MM-dd') = '2024-01-05'")>
+    <InlineData(Database.ACCESS, " tblOrder.Amount in (5,10) and tblDept.DeptName = CStr('Sales') and format(tblOrder.OrderDT,'yyyy-MM-dd')   = '2024-01-05'")>
     Public Sub GetWhereSQLTakesTableAndTypeFromTheDictionary(ByVal p_Database As Database, ByVal p_Expected As String)
         Dim v_Where As New clsWhere
         v_Where.AddRow(SQLOperator.In, "Amount", "5,10")
-        v_Where.AddAndRow(SQLOperator.Equal, "DeptName", "sales")
+        v_Where.AddAndRow(SQLOperator.Equal, "DeptName", "Sales")
         v_Where.AddAndRow(SQLOperator.Equal, "OrderDT", "2024-01-05")
 
         Assert.Equal(p_Expected, NewOrdersDatabase(p_Database).GetWhereSQL(v_Where, "clsOrder", "tblOrder"))
@@ -134,13 +134,27 @@ Public Class DALJobTests
     End Sub
 
     <Theory>
+    <InlineData(Database.MSSQL, 2)>
+    <InlineData(Database.ORACLE, 0)>
+    <InlineData(Database.ACCESS, 2)>
+    Public Sub ATextConditionInAnotherCaseFindsItsRowsWhereTheServerIgnoresCase(ByVal p_Database As Database, ByVal p_Expected As Integer)
+        Dim v_Data As clsData = NewOrders("OrderNo")
+        Dim v_Where As New clsWhere
+        v_Where.AddRow(SQLOperator.Equal, "DeptName", "SALES")
+
+        NewOrdersDatabase(p_Database).LoadData(v_Where, v_Data)
+
+        Assert.Equal(p_Expected, v_Data.Tables(0).Rows.Count)
+    End Sub
+
+    <Theory>
     <InlineData(Database.MSSQL)>
     <InlineData(Database.ORACLE)>
     <InlineData(Database.ACCESS)>
     Public Sub CheckWhereSQLAndCheckSQLGiveEmptyForGoodAndTheMessageForBad(ByVal p_Database As Database)
         Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
         Dim v_Good As New clsWhere
-        v_Good.AddRow(SQLOperator.Equal, "DeptName", "sales")
+        v_Good.AddRow(SQLOperator.Equal, "DeptName", "Sales")
         Dim v_Bad As New clsWhere
         v_Bad.AddRow(SQLOperator.Equal, "NoSuchField", "x")
 
@@ -163,7 +177,7 @@ Public Class DALJobTests
         v_DAL.InsertData(v_Data)
 
         Dim v_Row As DataRow = AllOrders(v_DAL).Rows(3)
-        Assert.Equal({"a4", "plant", 7.5D, #1/2/2024#}, {v_Row("OrderNo"), v_Row("DeptName"), v_Row("Amount"), v_Row("OrderDT")})
+        Assert.Equal({"a4", "Plant", 7.5D, #1/2/2024#}, {v_Row("OrderNo"), v_Row("DeptName"), v_Row("Amount"), v_Row("OrderDT")})
         Assert.True(IsDBNull(v_Row("UpdateDT")))
         If p_Database = Database.MSSQL Then Assert.Equal(4L, Scalar(v_DAL, "select LineID from tblOrder where OrderNo = 'a4'"))
     End Sub
@@ -208,7 +222,7 @@ Public Class DALJobTests
     Public Sub DeleteDataBySQLDeletesByAConditionOnTheJoinedTable(ByVal p_Database As Database)
         Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
         Dim v_Where As New clsWhere
-        v_Where.AddRow(SQLOperator.Equal, "DeptName", "sales")
+        v_Where.AddRow(SQLOperator.Equal, "DeptName", "Sales")
 
         v_DAL.DeleteDataBySQL(NewOrders("OrderNo"), v_Where)
 
@@ -232,7 +246,7 @@ Public Class DALJobTests
         v_DAL.ExecSQL(v_Para, v_Data)
 
         Assert.Equal({"a1", "a2"}, OrderNos(v_Data.Tables("Orders")))
-        Assert.Equal("sales", v_Data.Tables("Dept").Rows(0)("DeptName"))
+        Assert.Equal("Sales", v_Data.Tables("Dept").Rows(0)("DeptName"))
     End Sub
 
     <Theory>
@@ -242,11 +256,11 @@ Public Class DALJobTests
     Public Sub ExecSQLNonQueryRunsWithParameters(ByVal p_Database As Database)
         Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
         Dim v_Para As New clsParaPackage("update tblDept set DeptName = " & Place(p_Database, "Name") & " where DeptID = " & Place(p_Database, "ID"))
-        v_Para.ParaList = {Para(p_Database, "Name", "shop"), Para(p_Database, "ID", "d2")}
+        v_Para.ParaList = {Para(p_Database, "Name", "Shop"), Para(p_Database, "ID", "d2")}
 
         v_DAL.ExecSQLNonQuery(v_Para)
 
-        Assert.Equal("shop", Scalar(v_DAL, "select DeptName from tblDept where DeptID = 'd2'"))
+        Assert.Equal("Shop", Scalar(v_DAL, "select DeptName from tblDept where DeptID = 'd2'"))
     End Sub
 
     <Theory>
@@ -270,7 +284,7 @@ Public Class DALJobTests
 
         Assert.Equal("42", CStr(v_Total.Value))
         Assert.Equal(1, v_Data.Tables.Count)
-        Assert.Equal("sales", v_Data.Tables("Depts").Rows(0)(0))
+        Assert.Equal("Sales", v_Data.Tables("Depts").Rows(0)(0))
     End Sub
 
     <Theory>

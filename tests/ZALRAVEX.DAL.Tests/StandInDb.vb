@@ -43,7 +43,7 @@ Public Module StandInDb
             "create table tblDept (DeptID varchar(10) primary key, DeptName varchar(50))",
             "create table tblOrder (" & If(v_IsMssql, "LineID int IDENTITY(1,1) NOT NULL, ", "") &
             "OrderNo varchar(10) primary key, DeptID varchar(10), Amount decimal(18,2), OrderDT datetime, UpdateDT datetime)",
-            "insert into tblDept values ('d1', 'sales'); insert into tblDept values ('d2', 'plant')",
+            "insert into tblDept values ('d1', 'Sales'); insert into tblDept values ('d2', 'Plant')",
             "insert into tblOrder (OrderNo, DeptID, Amount, OrderDT) values ('a1', 'd1', 10, '2024-01-05 09:30:00'), ('a2', 'd1', 20, '2024-01-06 00:00:00'), ('a3', 'd2', 5, '2024-01-05 17:00:00')",
             "create table StandInProcedure (ProcName varchar(100), Body text)",
             "insert into StandInProcedure values ('TBLORDER_PACKAGE.TBLORDER_INSERT', 'insert into tblOrder (OrderNo, DeptID, Amount, OrderDT) values (:pOrderNo, :pDeptID, :pAmount, :pOrderDT)')," &

@@ -11,7 +11,7 @@ Namespace Global.System.Data.SqlClient
         End Sub
 
         Protected Overrides Function FunctionTypes() As Type()
-            Return {GetType(DatabaseStandIn.GetdateFunction), GetType(DatabaseStandIn.CharindexFunction)}
+            Return {GetType(DatabaseStandIn.GetdateFunction), GetType(DatabaseStandIn.CharindexFunction), GetType(DatabaseStandIn.RowVersionFunction)}
         End Function
 
         ' Parameters are named with their @ in the text.
@@ -19,11 +19,12 @@ Namespace Global.System.Data.SqlClient
             Return p_Name
         End Function
 
-        ' timestamp is SQL Server's row version, binary, where SQLite's driver reads a date.
-        Friend Overrides Function DeclaredType(ByVal p_Declared As String) As Type
-            If String.Equals(p_Declared, "timestamp", StringComparison.OrdinalIgnoreCase) Then Return GetType(Byte())
-            Return Nothing
-        End Function
+        ' timestamp and rowversion are SQL Server's row version.
+        Friend Overrides ReadOnly Property HasRowVersion() As Boolean
+            Get
+                Return True
+            End Get
+        End Property
 
         ' SQL Server compares text without case.
         Friend Overrides ReadOnly Property ComparesWithoutCase() As Boolean
@@ -92,6 +93,29 @@ Namespace Global.System.Data.SqlClient
         Public Sub New(ByVal p_Text As String, ByVal p_Connection As SqlConnection)
             SelectCommand = New SqlCommand(p_Text, p_Connection)
         End Sub
+    End Class
+
+End Namespace
+
+Namespace Global.DatabaseStandIn
+
+    ''' <summary>
+    ''' StandInRowVersion(): a new 8-byte row version, greater than any given before in this process
+    ''' and, as it starts from the clock, than those of earlier processes.
+    ''' </summary>
+    <SqliteFunction(Name:="StandInRowVersion", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    Public Class RowVersionFunction
+        Inherits SqliteFunction
+        Private Shared s_Last As Long
+        Public Overrides Function Invoke(ByVal args() As Object) As Object
+            Dim l_Bytes As Byte()
+            SyncLock GetType(RowVersionFunction)
+                s_Last = Math.Max(s_Last + 1, Date.UtcNow.Ticks)
+                l_Bytes = BitConverter.GetBytes(s_Last)
+            End SyncLock
+            Array.Reverse(l_Bytes)
+            Return l_Bytes
+        End Function
     End Class
 
 End Namespace

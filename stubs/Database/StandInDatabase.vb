@@ -33,12 +33,13 @@ Namespace Global.DatabaseStandIn
         Friend MustOverride ReadOnly Property ComparesWithoutCase() As Boolean
 
         ''' <summary>
-        ''' The type of a column of nulls declared p_Declared, where this server's meaning of the
-        ''' declaration differs from SQLite's driver; Nothing leaves it to the driver.
+        ''' True where a column declared timestamp or rowversion is this server's row version.
         ''' </summary>
-        Friend Overridable Function DeclaredType(ByVal p_Declared As String) As Type
-            Return Nothing
-        End Function
+        Friend Overridable ReadOnly Property HasRowVersion() As Boolean
+            Get
+                Return False
+            End Get
+        End Property
 
         Friend ReadOnly Property Inner() As SqliteConnection
             Get
@@ -549,7 +550,7 @@ Namespace Global.DatabaseStandIn
                         End If
                     End If
                 Next
-                If l_Type Is Nothing Then l_Type = If(v_Connection.DeclaredType(p_Reader.GetDataTypeName(i)), p_Reader.GetFieldType(i))
+                If l_Type Is Nothing Then l_Type = p_Reader.GetFieldType(i)
                 l_Table.Columns.Add(l_Unique, l_Type)
             Next
             For Each l_Values As Object() In l_Rows
@@ -724,6 +725,20 @@ Namespace Global.DatabaseStandIn
                             l_Table & ") Where rowid = New.rowid; End")
                         Return l_Column & m.Groups(2).Value
                     End Function, OPTS)
+
+                ' A column declared timestamp or rowversion gets a new row version, as binary, on every
+                ' insert and update where the server has row versions
+                If p_Connection.HasRowVersion Then
+                    l_Sql = Regex.Replace(l_Sql, "(?<=[(,]\s*)([\w\[\]]+)\s+(?:timestamp|rowversion)\b", _
+                        Function(m)
+                            Dim l_Column As String = m.Groups(1).Value
+                            For Each l_Event As String In {"Insert", "Update"}
+                                l_After.Add("Create Trigger [" & l_Table.Trim("["c, "]"c) & "_" & l_Column.Trim("["c, "]"c) & "_" & l_Event & "_rowversion] After " & l_Event & _
+                                    " On " & l_Table & " Begin Update " & l_Table & " Set " & l_Column & " = StandInRowVersion() Where rowid = New.rowid; End")
+                            Next
+                            Return l_Column & " binary"
+                        End Function, OPTS)
+                End If
 
                 ' Text columns compare without case where the server does
                 If p_Connection.ComparesWithoutCase Then

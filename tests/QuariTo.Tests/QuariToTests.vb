@@ -87,6 +87,34 @@ Public Class QuariToTests
                      {v_Row("WiringBoardName"), v_Row("CarMode"), v_Row("MaterialName"), v_Row("UserName"), CStr(v_Row("LineID"))})
     End Sub
 
+    ''' <summary>
+    ''' tblUserInfo.StampTime is a SQL Server timestamp: a copy loaded before another update of
+    ''' the row is refused, a freshly loaded one is written and deleted.
+    ''' </summary>
+    <Fact>
+    Public Sub UpdateAndDeleteWithTheTimestampRefuseOnlyAStaleCopy()
+        Dim v_User As New QuariTo.clsUserInfoData
+        v_User.UserInfoTable.Rows.Add("", "U1", "pw", 0, 0, "Li Lei")
+        v_DAL.InsertData(v_User)
+        Dim v_Stale As New QuariTo.clsUserInfoData
+        v_DAL.LoadData(New clsWhere, v_Stale)
+        Dim v_Fresh As New QuariTo.clsUserInfoData
+        v_DAL.LoadData(New clsWhere, v_Fresh)
+
+        v_Fresh.UserInfoTable.Rows(0)("Password") = "new"
+        v_DAL.UpdateData(v_Fresh, True)
+        v_Stale.UserInfoTable.Rows(0)("Password") = "old"
+        Dim v_Error As Exception = Assert.ThrowsAny(Of Exception)(Function() v_DAL.UpdateData(v_Stale, True))
+        v_DAL.LoadData(New clsWhere, v_Fresh)
+        Assert.Equal("new", v_Fresh.UserInfoTable.Rows(0)("Password"))
+        v_Fresh.UserInfoTable.Rows(0).Delete()
+        v_DAL.DeleteData(v_Fresh, True)
+
+        Assert.Contains("Concurrency violation", v_Error.Message)
+        v_DAL.LoadData(New clsWhere, v_Fresh)
+        Assert.Equal(0, v_Fresh.UserInfoTable.Rows.Count)
+    End Sub
+
     <Fact>
     Public Sub TheProcedureWrappersSendEachParameterAndReadTheOutputsBack()
         v_DAL.ExecSQLNonQuery(New clsParaPackage("create table StandInProcedure (ProcName varchar(100), Body text)"))

@@ -358,7 +358,10 @@ Friend Class clsAccessDAL
             If p_Data Is Nothing Then
                 Throw New Exception("查询数据出错：接收实体没有实例化")
             End If
-            strTableName = Me.GetTableName(p_Data, p_Where)
+            strTableName = p_TableName
+            If strTableName = "" Then
+                strTableName = Me.GetTableName(p_Data, p_Where)
+            End If
             If strTableName = "" Then
                 Throw New Exception("查询数据出错：在clsWhere实体和接收实体里都找不到查询的表名")
             End If

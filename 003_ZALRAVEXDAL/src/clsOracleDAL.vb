@@ -297,15 +297,16 @@ Friend Class clsOracleDAL
         End Try
     End Function
     ''' <summary>
-    ''' The name of the table being read comes from the first table of p_Data. p_Data must already
-    ''' contain a table named by MappingName, which defaults to that table name.
+    ''' The name of the table being read is p_TableName, or when it is empty comes from GetTableName.
+    ''' p_Data must already contain a table named by MappingName, which defaults to that table name.
     ''' </summary>
     Public Function LoadData(ByVal p_Where As clsWhere, ByVal p_Data As clsData, Optional ByVal p_TableName As String = "") As String Implements iDAL.LoadData
         Dim strSQL As String = ""
         Try
             Try
                 If p_Data Is Nothing Then Throw New Exception("查询数据出错：接收实体没有实例化")
-                Dim tTableName As String = GetTableName(p_Data, p_Where)
+                Dim tTableName As String = p_TableName
+                If tTableName = "" Then tTableName = GetTableName(p_Data, p_Where)
                 If tTableName = "" Then Throw New Exception("查询数据出错：在clsWhere实体和接收实体里都找不到查询的表名")
                 If p_Where Is Nothing Then p_Where = New clsWhere(True)
                 If p_Where.MappingName = "" Then p_Where.MappingName = tTableName

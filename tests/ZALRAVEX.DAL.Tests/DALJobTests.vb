@@ -51,6 +51,24 @@ Public Class DALJobTests
     End Sub
 
     <Theory>
+    <InlineData(Database.ORACLE)>
+    <InlineData(Database.ACCESS)>
+    Public Sub LoadDataWithATableNameFillsThatTableOfTheSet(ByVal p_Database As Database)
+        Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
+        v_DAL.ExecSQLNonQuery(New clsParaPackage("insert into zdDDClassInfo (ClassName, TableName, FieldName, SortNo, FieldType, VBType, IsPrimary, IsIdentity, LinkTableName)" &
+            " select ClassName, 'tblDept', 'DeptName', 1, FieldType, VBType, 0, 0, LinkTableName from zdDDClassInfo where FieldName = 'OrderNo'"))
+        Dim v_Data As clsData = NewOrders("OrderNo")
+        v_Data.Tables.Add("tblDept").Columns.Add("DeptName")
+        Dim v_Where As New clsWhere
+        v_Where.OrderBy = "DeptName"
+
+        v_DAL.LoadData(v_Where, v_Data, "tblDept")
+
+        Assert.Equal(0, v_Data.Tables("tblOrder").Rows.Count)
+        Assert.Equal({"Plant", "Sales"}, v_Data.Tables("tblDept").Rows.Cast(Of DataRow).Select(Function(r) CStr(r("DeptName"))))
+    End Sub
+
+    <Theory>
     <InlineData(Database.MSSQL)>
     <InlineData(Database.ORACLE)>
     <InlineData(Database.ACCESS)>

@@ -689,6 +689,16 @@ Namespace Global.DatabaseStandIn
         End Function
 
         ''' <summary>
+        ''' The trigger [table_column_p_Name] that, after p_Event on p_Table and where p_When holds,
+        ''' sets p_Column of the row to p_Value.
+        ''' </summary>
+        Private Shared Function SetAfter(ByVal p_Event As String, ByVal p_Table As String, ByVal p_Column As String, ByVal p_Name As String, _
+                                         ByVal p_When As String, ByVal p_Value As String) As String
+            Return "Create Trigger [" & p_Table.Trim("["c, "]"c) & "_" & p_Column.Trim("["c, "]"c) & "_" & p_Name & "] After " & p_Event & " On " & p_Table & _
+                p_When & " Begin Update " & p_Table & " Set " & p_Column & " = " & p_Value & " Where rowid = New.rowid; End"
+        End Function
+
+        ''' <summary>
         ''' The statement as SQLite runs it, followed by any statement it needs after it.
         ''' </summary>
         Public Shared Function Rewrite(ByVal p_Sql As String, ByVal p_Connection As StandInConnection) As List(Of String)
@@ -720,9 +730,8 @@ Namespace Global.DatabaseStandIn
                 l_Sql = Regex.Replace(l_Sql, "([\w\[\]]+)(\s+\w+(?:\s*\([\d\s,]*\))?)\s+identity\s*\(\s*1\s*,\s*1\s*\)(\s+not\s+null)?", _
                     Function(m)
                         Dim l_Column As String = m.Groups(1).Value
-                        l_After.Add("Create Trigger [" & l_Table.Trim("["c, "]"c) & "_" & l_Column.Trim("["c, "]"c) & "_identity] After Insert On " & l_Table & _
-                            " When New." & l_Column & " Is Null Begin Update " & l_Table & " Set " & l_Column & " = (Select IfNull(Max(" & l_Column & "), 0) + 1 From " & _
-                            l_Table & ") Where rowid = New.rowid; End")
+                        l_After.Add(SetAfter("Insert", l_Table, l_Column, "identity", " When New." & l_Column & " Is Null", _
+                            "(Select IfNull(Max(" & l_Column & "), 0) + 1 From " & l_Table & ")"))
                         Return l_Column & m.Groups(2).Value
                     End Function, OPTS)
 
@@ -733,8 +742,7 @@ Namespace Global.DatabaseStandIn
                         Function(m)
                             Dim l_Column As String = m.Groups(1).Value
                             For Each l_Event As String In {"Insert", "Update"}
-                                l_After.Add("Create Trigger [" & l_Table.Trim("["c, "]"c) & "_" & l_Column.Trim("["c, "]"c) & "_" & l_Event & "_rowversion] After " & l_Event & _
-                                    " On " & l_Table & " Begin Update " & l_Table & " Set " & l_Column & " = StandInRowVersion() Where rowid = New.rowid; End")
+                                l_After.Add(SetAfter(l_Event, l_Table, l_Column, l_Event & "_rowversion", "", "StandInRowVersion()"))
                             Next
                             Return l_Column & " binary"
                         End Function, OPTS)

@@ -193,8 +193,8 @@ Public Class clsUserInfoData
         '设置默认值
         '用户ID
         ucitem.Columns(USERINFO_USERID).DefaultValue = ""
-        '密码
-        ucitem.Columns(USERINFO_PASSWORD).DefaultValue = "123456"
+        '密码：无默认值，新用户的密码须明确设置
+        ucitem.Columns(USERINFO_PASSWORD).DefaultValue = DBNull.Value
         'User状态
         ucitem.Columns(USERINFO_USERSTATUS).DefaultValue = 0
         '管理员标识：1是；0否

@@ -116,6 +116,19 @@ Public Class QuariToTests
     End Sub
 
     <Fact>
+    Public Sub AUserSavedWithoutAPasswordGetsNone()
+        Dim v_User As New QuariTo.clsUserInfoData
+        Dim v_Row As DataRow = v_User.UserInfoTable.NewRow()
+        v_Row("UserID") = "U1"
+        v_User.UserInfoTable.Rows.Add(v_Row)
+        v_DAL.InsertData(v_User)
+
+        v_User = New QuariTo.clsUserInfoData
+        v_DAL.LoadData(New clsWhere, v_User)
+        Assert.Equal(DBNull.Value, v_User.UserInfoTable.Rows(0)("Password"))
+    End Sub
+
+    <Fact>
     Public Sub TheProcedureWrappersSendEachParameterAndReadTheOutputsBack()
         v_DAL.ExecSQLNonQuery(New clsParaPackage("create table StandInProcedure (ProcName varchar(100), Body text)"))
         StoreProcedure("pr_Altevio_ChartByType", "select @Type || @MemberID || @Parameter1 || @Parameter9 || @UserID || @WhereSQL as [@ReturnMsg], @ReturnValue + 1 as [@ReturnValue]")

@@ -552,9 +552,6 @@ Friend MustInherit Class clsDBMake
 					l_FieldName = l_SelectFields.QueryTableName & "." & tblDDClassInfo.Rows(i).Item("FieldName").ToString
 				Else
 					l_FieldName = tblDDClassInfo.Rows(i).Item("LinkTableName").ToString & "." & tblDDClassInfo.Rows(i).Item("LinkDes").ToString
-					If tblDDClassInfo.Rows(i).Item("LinkDes").ToString <> tblDDClassInfo.Rows(i).Item("FieldName").ToString Then
-						l_FieldName = l_FieldName & " As " & tblDDClassInfo.Rows(i).Item("FieldName").ToString
-					End If
 				End If
 				If i = 0 Then
 					sbSQL.Append(" " & l_FieldName)
@@ -568,9 +565,9 @@ Friend MustInherit Class clsDBMake
 			For i = 0 To tblWhere.Rows.Count - 1
 				If tblWhere.Rows(i).Item("FunctionName").ToString = "" Then
 					If sbSQL.Length = 0 Then
-						sbSQL.Append(" " & tblWhere.Rows(i).Item("TableName").ToString & "." & tblWhere.Rows(i).Item("FieldName").ToString)
+						sbSQL.Append(" " & GetFieldFullName(tblWhere.Rows(i)))
 					Else
-						sbSQL.Append(", " & tblWhere.Rows(i).Item("TableName").ToString & "." & tblWhere.Rows(i).Item("FieldName").ToString)
+						sbSQL.Append(", " & GetFieldFullName(tblWhere.Rows(i)))
 					End If
 				End If
 			Next
@@ -596,7 +593,7 @@ Friend MustInherit Class clsDBMake
 		Dim i As Integer
 		Dim l_FieldName() As String
 		For i = 0 To l_OrderBys.Length - 1
-			l_FieldName = l_OrderBys(i).Split(" "c)
+			l_FieldName = l_OrderBys(i).Trim.Split(" "c)
 			If l_FieldName.Length > 0 Then
 				sb.Append(GetFieldFullName(l_FieldName(0), p_FromData))
 				If l_FieldName.Length > 1 Then
@@ -661,7 +658,7 @@ Friend MustInherit Class clsDBMake
 			Me.FormatSQLWhere(p_FromData, p_Where)
 			l_SelectFields = Me.GetSelectFields(p_ReturnData, p_Where.MappingName, p_FromData)
 			Me.FormatFieldsForSelect(l_SelectFields, p_Where)
-			If l_SelectFields Is Nothing And p_Where.tblWhereSelect.Rows.Count = 0 Then
+			If (l_SelectFields Is Nothing OrElse l_SelectFields.zdDDClassInfo.Rows.Count = 0) And p_Where.tblWhereSelect.Rows.Count = 0 Then
 				Throw New System.Exception("错误：组合Select时出错，找不到一个有效的查询字段！")
 			End If
 			l_Select = Me.GetSelect(p_Where, l_SelectFields)

@@ -140,7 +140,7 @@ Class clsMsSqlMake
                     Dim l_ValueA As String = l_DataView(i).Item("Value1").ToString
                     Dim l_ValueB As String = l_DataView(i).Item("Value2").ToString
                     If l_ValueA = "[_Null]" Then
-                        l_ResultsSql.Append(" " & l_TableName & l_FieldName & " IS NULL ")
+                        l_ResultsSql.Append(" " & l_TableName & l_FieldName & If(l_Operator = SQLOperator.NotEqual, " IS NOT NULL ", " IS NULL "))
                         Continue For
                     End If
                     l_ValueA = Me.GetWhereValue(l_Operator, l_FieldType, l_ValueA)

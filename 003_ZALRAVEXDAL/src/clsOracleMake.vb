@@ -163,7 +163,7 @@ Friend Class clsOracleMake
                     Dim l_Value1 As String = lp_DataCol(l_Index)("Value1").ToString
                     Dim l_Value2 As String = lp_DataCol(l_Index)("Value2").ToString
                     If l_Value1 = "[_Null]" Then
-                        l_sql.Append(" " & l_TableName & l_SQLField & " IS NULL ")
+                        l_sql.Append(" " & l_TableName & l_SQLField & If(l_Opera = SQLOperator.NotEqual, " IS NOT NULL ", " IS NULL "))
                     Else
                         l_Value1 = GetWhereValue(l_Opera, l_SQLFieldType, l_Value1)
                         l_Value2 = GetWhereValue(l_Opera, l_SQLFieldType, l_Value2)

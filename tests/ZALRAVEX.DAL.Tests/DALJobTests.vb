@@ -16,7 +16,7 @@ Public Class DALJobTests
         v_Where.AddRow(SQLOperator.Over, "Amount", "6")
         v_Where.AddOr()
         v_Where.AddRow(SQLOperator.Equal, "DeptName", "Plant")
-        v_Where.OrderBy = "Amount DESC"
+        v_Where.OrderBy = "DeptID, Amount DESC"
         v_Where.TopNum = 2
 
         v_DAL.LoadData(v_Where, v_Data)
@@ -39,15 +39,19 @@ Public Class DALJobTests
 
     <Fact>
     Public Sub LoadDataWithAnAggregateGroupsByTheOtherFields()
-        Dim v_Data As clsData = NewOrders("DeptID", "Amount")
+        Dim v_DAL As iDAL = NewOrdersDatabase(Database.MSSQL)
+        v_DAL.ExecSQLNonQuery(New clsParaPackage("insert into zdDDClassInfo (ClassName, TableName, FieldName, SortNo, FieldType, VBType, IsPrimary, IsIdentity, TableKey, LinkTableName, LinkTableKey, LinkDes)" &
+            " values ('clsOrder', 'tblOrder', 'Dept', 8, '22', 'System.String', 0, 0, 'DeptID', 'tblDept', 'DeptID', 'DeptName')"))
+        Dim v_Data As clsData = NewOrders("DeptID", "Dept", "Amount")
         Dim v_Where As New clsWhere
         v_Where.AddSelectAggregateField(AggregateFunction.SUM, "Amount", "Amount")
         v_Where.OrderBy = "DeptID"
 
-        Dim v_SQL As String = NewOrdersDatabase(Database.MSSQL).LoadData(v_Where, v_Data)
+        Dim v_SQL As String = v_DAL.LoadData(v_Where, v_Data)
 
-        Assert.Contains("Group By tblOrder.DeptID", v_SQL)
+        Assert.Contains("Group By tblOrder.DeptID, tblDept.DeptName ", v_SQL)
         Assert.Equal({30D, 5D}, v_Data.Tables(0).Rows.Cast(Of DataRow).Select(Function(r) CDec(r("Amount"))))
+        Assert.Equal("Plant", v_Data.Tables(0).Rows(1)("Dept"))
     End Sub
 
     <Theory>

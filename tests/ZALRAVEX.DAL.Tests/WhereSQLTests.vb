@@ -24,6 +24,7 @@ Public Class WhereSQLTests
         v_Where.AddNot()
         v_Where.AddRow(SQLOperator.Equal, "M", clsWhere.VALUE_NULL)
         v_Where.AddAndRow(SQLOperator.Equal, "N", clsWhere.VALUE_SPECIAL & "N+1")
+        v_Where.AddAndRow(SQLOperator.NotEqual, "O", clsWhere.VALUE_NULL)
         Return v_Where
     End Function
 
@@ -37,7 +38,7 @@ Public Class WhereSQLTests
         Assert.Equal(" A = " & p_Values(0) & " and B <> " & p_Values(1) & " or ( C > " & p_Values(2) & " and D >= " & p_Values(3) & " )" &
                      " and E < " & p_Values(4) & " and F <= " & p_Values(5) & " and (G between " & p_Values(6) & " And " & p_Values(7) & ")" &
                      " and H in ('x','y') and I not in ('z') and J like '%m%' and K like 'n%' and L like '%o'" &
-                     " and not M IS NULL  and N = N+1", v_SQL)
+                     " and not M IS NULL  and N = N+1 and O IS NOT NULL ", v_SQL)
     End Sub
 
 End Class

@@ -84,7 +84,7 @@ Public Class Factory
         If p_ConnectionStr <> "" Then
             If p_ConnectionStr.IndexOf("Microsoft.Jet.OLEDB") > 0 Then
                 v_Database = Database.ACCESS
-            ElseIf p_ConnectionStr.IndexOf("Data Source") > 0 And p_ConnectionStr.IndexOf("Database=") < 0 Then
+            ElseIf p_ConnectionStr.IndexOf("Data Source") >= 0 And p_ConnectionStr.IndexOf("Database=") < 0 Then
                 v_Database = Database.ORACLE
             End If
         End If

@@ -412,4 +412,12 @@ Public Class DALJobTests
         Assert.Contains("无法连接数据库：连接字符串为空！", Assert.ThrowsAny(Of Exception)(Function() Factory.GetDAL().ExecSQLNonQuery(New clsParaPackage("select 1"))).Message)
     End Sub
 
+    <Theory>
+    <InlineData("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=a.mdb", Database.ACCESS)>
+    <InlineData("Data Source=orcl;User Id=a", Database.ORACLE)>
+    <InlineData("Server=s;Database=d", Database.MSSQL2005)>
+    Public Sub GetDatabaseTellsTheServerFromTheConnectionString(ByVal p_ConnectionStr As String, ByVal p_Database As Database)
+        Assert.Equal(p_Database, Factory.GetDatabase(p_ConnectionStr))
+    End Sub
+
 End Class

@@ -609,7 +609,7 @@ Friend Class clsAccessDAL
                     .DeleteCommand.Transaction = Me.v_Trans
                 End If
                 ' Update sends the Deleted rows of that table through DeleteCommand.
-                .Update(p_Data, strTableName)
+                .Update(p_Data.Tables(strTableName).Select("", "", DataViewRowState.Deleted))
             End With
         Catch MyException As Exception
             Throw New Exception(strSQL & vbCrLf & MyException.Message)
@@ -658,7 +658,7 @@ Friend Class clsAccessDAL
                 If Not (Me.v_Trans Is Nothing) Then
                     .InsertCommand.Transaction = Me.v_Trans
                 End If
-                .Update(p_Data, strTableName)
+                .Update(p_Data.Tables(strTableName).Select("", "", DataViewRowState.Added))
             End With
         Catch MyException As Exception
             Throw New Exception(strSQL & vbCrLf & MyException.Message)

@@ -609,7 +609,7 @@ Friend Class clsMssqlDAL
                         .DeleteCommand.Transaction = v_Trans
                     End If
 
-                    .Update(p_Data, v_TableName)
+                    .Update(p_Data.Tables(v_TableName).Select("", "", DataViewRowState.Deleted))
                 End With
             Catch err As Exception
                 Throw New Exception(v_SQL & vbCrLf & err.Message)
@@ -660,7 +660,7 @@ Friend Class clsMssqlDAL
                         .InsertCommand.Transaction = v_Trans
                     End If
 
-                    .Update(p_Data, v_TableName)
+                    .Update(p_Data.Tables(v_TableName).Select("", "", DataViewRowState.Added))
                 End With
             Catch err As Exception
                 Throw New Exception(v_SQL & vbCrLf & err.Message)

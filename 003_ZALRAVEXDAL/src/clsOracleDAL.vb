@@ -483,7 +483,7 @@ Friend Class clsOracleDAL
                         .DeleteCommand.Transaction = v_Trans
                     End If
 
-                    .Update(p_Data, tTableName)
+                    .Update(p_Data.Tables(tTableName).Select("", "", DataViewRowState.Deleted))
                 End With
             Catch ex As Exception
                 Throw New Exception(strSQL & vbCrLf & ex.Message)
@@ -517,7 +517,7 @@ Friend Class clsOracleDAL
                         .InsertCommand.Transaction = v_Trans
                     End If
 
-                    .Update(p_Data, tTableName)
+                    .Update(p_Data.Tables(tTableName).Select("", "", DataViewRowState.Added))
                 End With
             Catch ex As Exception
                 Throw New Exception(strSQL & vbCrLf & ex.Message)

@@ -231,10 +231,14 @@ Public Class DALJobTests
         Dim v_Data As clsData = NewOrders("OrderNo")
         v_DAL.LoadData(New clsWhere, v_Data)
         v_Data.Tables(0).Select("OrderNo='a2'")(0).Delete()
+        v_Data.Tables(0).Rows.Add("a4")
 
+        ' InsertData sends only the added rows and DeleteData only the deleted ones.
+        v_DAL.InsertData(v_Data)
+        v_Data.Tables(0).Rows.Add("a5")
         v_DAL.DeleteData(v_Data)
 
-        Assert.Equal({"a1", "a3"}, OrderNos(AllOrders(v_DAL)))
+        Assert.Equal({"a1", "a3", "a4"}, OrderNos(AllOrders(v_DAL)))
     End Sub
 
     <Theory>

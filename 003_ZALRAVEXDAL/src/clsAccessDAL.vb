@@ -1114,7 +1114,7 @@ Friend Class clsAccessDAL
             ' p_IsSelect widens the filter to also include rows whose FieldName contains a
             ' space.
             If p_IsSelect Then
-                strSelectSQL &= " and (IsDBField=" & 1 & " or charindex(' ',FieldName)>0)"
+                strSelectSQL &= " and (IsDBField=" & 1 & " or InStr(FieldName,' ')>0)"
             Else
                 strSelectSQL &= " and IsDBField=" & 1
             End If

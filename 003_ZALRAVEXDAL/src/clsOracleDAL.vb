@@ -4,7 +4,7 @@ Imports ZALRAVEX.Query
 Friend Class clsOracleDAL
     Implements IDisposable, iDAL
 #Region " Define "
-    Private Const SQL_DATETIME As String = "select SysDate()"
+    Private Const SQL_DATETIME As String = "select SysDate from dual"
     ''' <summary>
     ''' Used when metadata is requested with both class and table names empty.
     ''' </summary>
@@ -870,7 +870,7 @@ Friend Class clsOracleDAL
             strSQL = "Select * from zdDDClassInfo Where ClassName=:ClassName and TableName=:TableName "
             tadp.SelectCommand.Parameters.AddWithValue("ClassName", If(p_ClassName, ""))
             tadp.SelectCommand.Parameters.AddWithValue("TableName", If(p_TableName, ""))
-            If p_IsSelect Then strSQL += " and (IsDBField=" & 1 & " or charindex(' ',FieldName)>0)" Else strSQL += " and IsDBField=" & 1
+            If p_IsSelect Then strSQL += " and (IsDBField=" & 1 & " or instr(FieldName,' ')>0)" Else strSQL += " and IsDBField=" & 1
         End If
         tadp.SelectCommand.CommandText = strSQL
         tadp.SelectCommand.CommandType = CommandType.Text

@@ -14,7 +14,7 @@ Namespace Global.System.Data.OleDb
         Protected Overrides Function FunctionTypes() As Type()
             Return {GetType(DatabaseStandIn.NowFunction), GetType(DatabaseStandIn.FormatFunction), GetType(DatabaseStandIn.CDateFunction), _
                     GetType(DatabaseStandIn.CStrFunction), GetType(DatabaseStandIn.CIntFunction), GetType(DatabaseStandIn.CLngFunction), _
-                    GetType(DatabaseStandIn.CBoolFunction), GetType(DatabaseStandIn.CDblFunction), GetType(DatabaseStandIn.CharindexFunction)}
+                    GetType(DatabaseStandIn.CBoolFunction), GetType(DatabaseStandIn.CDblFunction)}
         End Function
 
         ' Parameters bind by position.

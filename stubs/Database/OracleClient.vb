@@ -12,8 +12,7 @@ Namespace Global.System.Data.OracleClient
         End Sub
 
         Protected Overrides Function FunctionTypes() As Type()
-            Return {GetType(DatabaseStandIn.SysDateFunction), GetType(DatabaseStandIn.ToCharFunction), GetType(DatabaseStandIn.ToDateFunction), _
-                    GetType(DatabaseStandIn.CharindexFunction)}
+            Return {GetType(DatabaseStandIn.SysDateFunction), GetType(DatabaseStandIn.ToCharFunction), GetType(DatabaseStandIn.ToDateFunction)}
         End Function
 
         ' A parameter named without a prefix binds to :name in the text.
@@ -102,8 +101,8 @@ End Namespace
 
 Namespace Global.DatabaseStandIn
 
-    ''' <summary>SysDate(): the current time.</summary>
-    <SqliteFunction(Name:="SysDate", Arguments:=0, FuncType:=FunctionType.Scalar)>
+    ''' <summary>StandInSysDate(): the current time, what Oracle's SysDate gives.</summary>
+    <SqliteFunction(Name:="StandInSysDate", Arguments:=0, FuncType:=FunctionType.Scalar)>
     Public Class SysDateFunction
         Inherits SqliteFunction
         Public Overrides Function Invoke(ByVal args() As Object) As Object

@@ -720,6 +720,10 @@ Namespace Global.DatabaseStandIn
                 If l_Match.Success Then l_Sql = "Delete From " & l_Match.Groups(1).Value
             End If
 
+            ' Oracle's SysDate  ->  StandInSysDate(), and its one-row table dual goes
+            l_Sql = Regex.Replace(l_Sql, "\bSysDate\b(?!\s*\()", "StandInSysDate()", OPTS)
+            l_Sql = Regex.Replace(l_Sql, "\s+from\s+dual\b", "", OPTS)
+
             ' convert(varchar,cast(X as datetime),111) compares as the date part of X
             l_Sql = Regex.Replace(l_Sql, "convert\(\s*varchar\s*,\s*cast\((.+?)\s+as\s+datetime\)\s*,\s*111\s*\)", "date($1)", OPTS)
 

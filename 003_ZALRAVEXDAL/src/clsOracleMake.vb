@@ -220,7 +220,7 @@ Friend Class clsOracleMake
         If p_UseTimeStamp Then
             Dim l_TimeStampField As String = GetTimeStampField(p_FromData)
             If l_TimeStampField <> "" Then
-                Dim l_UseTimeStampPara As New System.Data.OracleClient.OracleParameter(Me.ParaPrefix & l_TimeStampField, _
+                Dim l_UseTimeStampPara As New System.Data.OracleClient.OracleParameter(PARA_USE_STAMPTIME, _
                 System.Data.OracleClient.OracleType.Number)
                 If p_UseTimeStamp Then
                     l_UseTimeStampPara.Value = 1
@@ -228,6 +228,7 @@ Friend Class clsOracleMake
                     l_UseTimeStampPara.Value = 0
                 End If
                 l_ret.Parameters.Add(l_UseTimeStampPara)
+                l_ret.Parameters.Add(New System.Data.OracleClient.OracleParameter(Me.ParaPrefix & l_TimeStampField, OracleClient.OracleType.Timestamp, 0, ParameterDirection.Input, False, 0, 0, l_TimeStampField, DataRowVersion.Original, Nothing))
             End If
         End If
         l_ret.CommandType = CommandType.StoredProcedure
@@ -289,7 +290,7 @@ Friend Class clsOracleMake
         If p_UseTimeStamp Then
             Dim l_TimeStampField As String = GetTimeStampField(p_FromData)
             If l_TimeStampField <> "" Then
-                Dim l_UseTimeStampPara As New System.Data.OracleClient.OracleParameter(Me.ParaPrefix & l_TimeStampField, _
+                Dim l_UseTimeStampPara As New System.Data.OracleClient.OracleParameter(PARA_USE_STAMPTIME, _
                 System.Data.OracleClient.OracleType.Number)
                 If p_UseTimeStamp Then
                     l_UseTimeStampPara.Value = 1
@@ -297,6 +298,7 @@ Friend Class clsOracleMake
                     l_UseTimeStampPara.Value = 0
                 End If
                 l_ret.Parameters.Add(l_UseTimeStampPara)
+                l_ret.Parameters.Add(New System.Data.OracleClient.OracleParameter(Me.ParaPrefix & l_TimeStampField, OracleClient.OracleType.Timestamp, 0, ParameterDirection.Input, False, 0, 0, l_TimeStampField, DataRowVersion.Original, Nothing))
             End If
         End If
         l_ret.CommandType = CommandType.StoredProcedure

@@ -241,6 +241,32 @@ Public Class DALJobTests
         Assert.Equal({"a1", "a3", "a4"}, OrderNos(AllOrders(v_DAL)))
     End Sub
 
+    ''' <summary>
+    ''' On Oracle the package procedures get the flag p_Use_TimeStamp and the timestamp as loaded.
+    ''' </summary>
+    <Fact>
+    Public Sub OracleUpdateAndDeleteWithTheTimestampRefuseOnlyAStaleCopy()
+        Dim v_DAL As iDAL = NewOrdersDatabase(Database.ORACLE)
+        v_DAL.ExecSQLNonQuery(New clsParaPackage("alter table tblOrder add Stamp int; update tblOrder set Stamp = 1;" &
+            " insert into zdDDClassInfo (ClassName, TableName, FieldName, SortNo, FieldType, VBType, IsPrimary, IsIdentity) values ('clsOrder', 'tblOrder', 'Stamp', 8, '18', 'System.DateTime', 0, 0);" &
+            " update StandInProcedure set Body = 'update tblOrder set Amount = :pAmount, Stamp = Stamp + 1 where OrderNo = :p_Orinigal_OrderNo and (:p_Use_TimeStamp = 0 or Stamp = :pStamp)' where ProcName like '%UPDATE';" &
+            " update StandInProcedure set Body = 'delete from tblOrder where OrderNo = :p_Orinigal_OrderNo and (:p_Use_TimeStamp = 0 or Stamp = :pStamp)' where ProcName like '%DELETE'"))
+        Dim v_Stale As clsData = NewOrders("OrderNo", "DeptID", "Amount", "OrderDT", "UpdateDT", "Stamp")
+        v_DAL.LoadData(New clsWhere, v_Stale)
+        Dim v_Fresh As clsData = NewOrders("OrderNo", "DeptID", "Amount", "OrderDT", "UpdateDT", "Stamp")
+        v_DAL.LoadData(New clsWhere, v_Fresh)
+
+        v_Fresh.Tables(0).Rows(0)("Amount") = 11D
+        v_DAL.UpdateData(v_Fresh, True)
+        v_Stale.Tables(0).Rows(0)("Amount") = 12D
+        Assert.Contains("Concurrency violation", Assert.ThrowsAny(Of Exception)(Function() v_DAL.UpdateData(v_Stale, True)).Message)
+        v_Stale.Tables(0).RejectChanges()
+        v_Stale.Tables(0).Rows(0).Delete()
+        Assert.Contains("Concurrency violation", Assert.ThrowsAny(Of Exception)(Function() v_DAL.DeleteData(v_Stale, True)).Message)
+
+        Assert.Equal(11D, AllOrders(v_DAL).Rows(0)("Amount"))
+    End Sub
+
     <Theory>
     <InlineData(Database.MSSQL)>
     <InlineData(Database.ORACLE)>

@@ -513,6 +513,7 @@ Friend Class clsAccessDAL
                 .Fill(MyReturnData)
                 .SelectCommand.Dispose()
             End With
+            MyReturnData.Tables.Remove(p_ReturnTable)
         Catch MyException As Exception
             Throw New Exception(strSQL & vbCrLf & MyException.Message)
         Finally

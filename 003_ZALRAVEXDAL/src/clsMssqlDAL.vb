@@ -485,7 +485,7 @@ Friend Class clsMssqlDAL
                 p_ReturnTable.TableName = p_TableName
                 ' A DataTable can belong to only one DataSet, so p_ReturnTable must not
                 ' already be in another one. It is renamed to p_TableName so the mapping fills
-                ' it.
+                ' it, and is taken out of v_DataTW again after the fill.
                 .Tables.Add(p_ReturnTable)
 
                 .ClassName = p_ClassName
@@ -511,6 +511,8 @@ Friend Class clsMssqlDAL
                     .Fill(v_DataTW)
                     .SelectCommand.Dispose()
                 End With
+                ' The filled table goes back to the caller, free to be loaded again.
+                .Tables.Remove(p_ReturnTable)
             End With
 
         Catch err As Exception

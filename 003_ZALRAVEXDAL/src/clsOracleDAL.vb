@@ -385,9 +385,9 @@ Friend Class clsOracleDAL
         Return strSQL
     End Function
     ''' <summary>
-    ''' Builds a temporary clsData holding p_ReturnTable, renamed p_TableName. The class name is used
-    ''' only for the metadata lookup. p_Where must not be Nothing, because it is dereferenced
-    ''' without a check.
+    ''' Builds a temporary clsData holding p_ReturnTable, renamed p_TableName, for the fill alone.
+    ''' The class name is used only for the metadata lookup. p_Where must not be Nothing, because
+    ''' it is dereferenced without a check.
     ''' </summary>
     Public Function LoadTableBySelectField(ByVal p_Where As clsWhere, ByVal p_ReturnTable As DataTable, ByVal p_ClassName As String, ByVal p_TableName As String) As String Implements iDAL.LoadTableBySelectField
         Dim strSQL As String = ""
@@ -415,6 +415,7 @@ Friend Class clsOracleDAL
                 .Fill(tTempData)
                 .SelectCommand.Dispose()
             End With
+            tTempData.Tables.Remove(p_ReturnTable)
         Catch ex As Exception
             Throw New Exception(strSQL & vbCrLf & ex.Message)
         Finally

@@ -95,7 +95,11 @@ Public Class DALJobTests
         v_Where.AddSelectField("OrderNo")
         v_Where.AddRow(SQLOperator.Equal, "DeptID", "d2")
 
-        NewOrdersDatabase(p_Database).LoadTableBySelectField(v_Where, v_Table, "clsOrder", "tblOrder")
+        Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
+        v_DAL.LoadTableBySelectField(v_Where, v_Table, "clsOrder", "tblOrder")
+        v_Table.Clear()
+
+        v_DAL.LoadTableBySelectField(v_Where, v_Table, "clsOrder", "tblOrder")
 
         Assert.Equal(1, v_Table.Columns.Count)
         Assert.Equal({"a3"}, OrderNos(v_Table))

@@ -1258,27 +1258,27 @@ Friend Class clsAccessDAL
     ''' 获得数据库类型
     ''' </summary>
     ''' <param name="p_Type">Int32[In]:类型</param>
-    ''' <returns>SqlDbType[Out]：返回的类型</returns>
+    ''' <returns>OleDbType[Out]：返回的类型</returns>
     ''' <history>
     '''		2003-7-16 15:32:08	Create
     '''</history>
-    Private Function GetDBType(ByVal p_Type As MyDBType) As System.Data.SqlDbType
+    Private Function GetDBType(ByVal p_Type As MyDBType) As OleDb.OleDbType
         Select Case p_Type
             Case MyDBType.DateTime
-                Return System.Data.SqlDbType.DateTime
+                Return OleDb.OleDbType.Date
             Case MyDBType.Image
-                Return System.Data.SqlDbType.Image
+                Return OleDb.OleDbType.LongVarBinary
             Case MyDBType.Int
-                Return System.Data.SqlDbType.Int
+                Return OleDb.OleDbType.Integer
             Case MyDBType.Number
-                Return System.Data.SqlDbType.Decimal
+                Return OleDb.OleDbType.Decimal
             Case MyDBType.NVarChar
-                Return System.Data.SqlDbType.NVarChar
+                Return OleDb.OleDbType.VarWChar
             Case MyDBType.Text
-                Return System.Data.SqlDbType.Text
+                Return OleDb.OleDbType.LongVarWChar
             ' Any type not listed maps to VarChar.
             Case Else
-                Return System.Data.SqlDbType.VarChar
+                Return OleDb.OleDbType.VarChar
         End Select
     End Function
 

@@ -974,7 +974,7 @@ Friend Class clsOracleDAL
             Case MyDBType.Datetime
                 Return OracleClient.OracleType.DateTime
             Case MyDBType.Image
-                Return OracleClient.OracleType.BFile
+                Return OracleClient.OracleType.Blob
             Case MyDBType.Int
                 Return OracleClient.OracleType.Int32
             Case MyDBType.Number
@@ -995,6 +995,7 @@ Friend Class clsOracleDAL
                 Dim ParaName As String = p_DataPara.ParaList(I).Name
                 Dim NewParaName As String = ParaName.Replace("@", ":")
                 p_DataPara.CommandText = p_DataPara.CommandText.Replace(ParaName, NewParaName)
+                p_DataPara.ParaList(I).Name = ParaName.Replace("@", "")
             Next
         End If
     End Sub

@@ -311,8 +311,10 @@ Public Class DALJobTests
     <InlineData(Database.ACCESS)>
     Public Sub ExecSQLNonQueryRunsWithParameters(ByVal p_Database As Database)
         Dim v_DAL As iDAL = NewOrdersDatabase(p_Database)
-        Dim v_Para As New clsParaPackage("update tblDept set DeptName = " & Place(p_Database, "Name") & " where DeptID = " & Place(p_Database, "ID"))
-        v_Para.ParaList = {Para(p_Database, "Name", "Shop"), Para(p_Database, "ID", "d2")}
+        ' The Oracle DAL takes the @name form too, and writes it as :name.
+        Dim v_Form As Database = If(p_Database = Database.ORACLE, Database.MSSQL, p_Database)
+        Dim v_Para As New clsParaPackage("update tblDept set DeptName = " & Place(v_Form, "Name") & " where DeptID = " & Place(v_Form, "ID"))
+        v_Para.ParaList = {Para(v_Form, "Name", "Shop"), Para(v_Form, "ID", "d2")}
 
         v_DAL.ExecSQLNonQuery(v_Para)
 

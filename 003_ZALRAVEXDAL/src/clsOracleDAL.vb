@@ -718,7 +718,7 @@ Friend Class clsOracleDAL
                 If tTableName = "" Then Throw New Exception("检查查询实体出错：在clsWhere实体和接收实体里都找不到查询的表名")
                 strSQL = DBMake.FunMakeSelect(GetClassInfoDataByTableName(p_Data, tTableName, True), p_Where, p_Data)
                 If strSQL <> "" Then
-                    strSQL = strSQL.Insert(6, " TOP 1 ")
+                    strSQL = "select * from (" & strSQL & ") where rownum <= 1"
                 End If
                 Return CheckSQL(strSQL)
             Catch ex As Exception

@@ -710,6 +710,9 @@ Namespace Global.DatabaseStandIn
             l_Match = Regex.Match(l_Sql, "^(select\s+(?:distinct\s+)?)top\s+(\d+)\s(.*)$", OPTS)
             If l_Match.Success Then l_Sql = l_Match.Groups(1).Value & l_Match.Groups(3).Value & " LIMIT " & l_Match.Groups(2).Value
 
+            ' Oracle's select * from (...) where rownum <= N  ->  select * from (...) LIMIT N
+            l_Sql = Regex.Replace(l_Sql, "^(select\s+\*\s+from\s+\(.*\))\s+where\s+rownum\s*<=\s*(\d+)$", "$1 LIMIT $2", OPTS)
+
             ' Delete T From T <joins> where ...  ->  the rows of T that the joined select finds
             l_Match = Regex.Match(l_Sql, "^delete\s+(\w+)\s+from\s+(\1\b.*)$", OPTS)
             If l_Match.Success Then

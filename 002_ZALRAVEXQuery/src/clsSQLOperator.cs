@@ -66,7 +66,7 @@ namespace ZALRAVEX.Query
         #region " 字典維護 "
         /// <summary>
         /// Lazily filled on first access and shared by all instances; the first-access check is not
-        /// locked.
+        /// locked, but the dictionary is published only once it is filled.
         /// </summary>
         private static Dictionary<SQLOperator, string> _NameDictionary;
 
@@ -76,8 +76,7 @@ namespace ZALRAVEX.Query
             {
                 if (_NameDictionary == null)
                 {
-                    _NameDictionary = new Dictionary<SQLOperator, string>();
-                    Dictionary<SQLOperator, string> _WithHelper = _NameDictionary;
+                    Dictionary<SQLOperator, string> _WithHelper = new Dictionary<SQLOperator, string>();
                     _WithHelper.Add(SQLOperator.Equal, "=");
                     _WithHelper.Add(SQLOperator.NotEqual, "<>");
                     _WithHelper.Add(SQLOperator.Over, ">");
@@ -97,6 +96,7 @@ namespace ZALRAVEX.Query
                     _WithHelper.Add(SQLOperator.BracketLeft, "(");
                     _WithHelper.Add(SQLOperator.BracketRight, ")");
                     _WithHelper.Add(SQLOperator.Not, "不");
+                    _NameDictionary = _WithHelper;
                 }
 
                 return _NameDictionary;
@@ -118,9 +118,7 @@ namespace ZALRAVEX.Query
                 System.Data.DataRow l_NewRow = Tables[SQLOPERATOR_TABLE].NewRow();
                 l_NewRow[SQLOPERATOR_ID] = l_OperatorID;
                 l_NewRow[SQLOPERATOR_NAME] = NameDictionary[l_OperatorID];
-                // l_SortNo is never incremented, so every row gets SortNo 0 and row order follows
-                // dictionary enumeration.
-                l_NewRow[SQLOPERATOR_SORTNO] = l_SortNo;
+                l_NewRow[SQLOPERATOR_SORTNO] = l_SortNo++;
                 
                 Tables[SQLOPERATOR_TABLE].Rows.Add(l_NewRow);
             }
@@ -151,7 +149,7 @@ namespace ZALRAVEX.Query
                                 System.Data.DataRow l_NewRow = Tables[SQLOPERATOR_TABLE].NewRow();
                                 l_NewRow[SQLOPERATOR_ID] = l_OperatorID;
                                 l_NewRow[SQLOPERATOR_NAME] = NameDictionary[l_OperatorID];
-                                l_NewRow[SQLOPERATOR_SORTNO] = l_SortNo;
+                                l_NewRow[SQLOPERATOR_SORTNO] = l_SortNo++;
 
                                 Tables[SQLOPERATOR_TABLE].Rows.Add(l_NewRow);
                                 break;
@@ -176,7 +174,7 @@ namespace ZALRAVEX.Query
                     System.Data.DataRow l_NewRow = Tables[SQLOPERATOR_TABLE].NewRow();
                     l_NewRow[SQLOPERATOR_ID] = l_OperatorID;
                     l_NewRow[SQLOPERATOR_NAME] = NameDictionary[l_OperatorID];
-                    l_NewRow[SQLOPERATOR_SORTNO] = l_SortNo;
+                    l_NewRow[SQLOPERATOR_SORTNO] = l_SortNo++;
 
                     Tables[SQLOPERATOR_TABLE].Rows.Add(l_NewRow);
                 }

@@ -965,9 +965,12 @@ Friend Class clsAccessDAL
     '''</history>
     Public Sub CommitTrans() Implements iDAL.CommitTrans
         If Not (Me.v_Trans Is Nothing) Then
-            Me.v_Trans.Commit()
-            Me.v_Trans.Dispose()
-            Me.v_Trans = Nothing
+            Try
+                Me.v_Trans.Commit()
+            Finally
+                Me.v_Trans.Dispose()
+                Me.v_Trans = Nothing
+            End Try
         End If
         Me.CloseConnection()
     End Sub
@@ -980,9 +983,12 @@ Friend Class clsAccessDAL
     '''</history>
     Public Sub RollbackTrans() Implements iDAL.RollbackTrans
         If Not (Me.v_Trans Is Nothing) Then
-            Me.v_Trans.Rollback()
-            Me.v_Trans.Dispose()
-            Me.v_Trans = Nothing
+            Try
+                Me.v_Trans.Rollback()
+            Finally
+                Me.v_Trans.Dispose()
+                Me.v_Trans = Nothing
+            End Try
         End If
         Me.CloseConnection()
     End Sub

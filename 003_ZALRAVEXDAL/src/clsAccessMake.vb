@@ -298,7 +298,7 @@ Friend Class clsAccessMake
         End With
         If p_UseTimeStamp Then
             Dim strTimeStampPrimary As String = GetTimeStampField(p_FromData)
-            If strTimeStampPrimary <> "" Then
+            If strTimeStampPrimary <> "" AndAlso strWhere.Length > 0 Then
                 ' The timestamp term comes after the key terms and compares against the value as
                 ' loaded. A row changed since loading matches nothing, and the delete affects zero
                 ' rows.
@@ -306,8 +306,8 @@ Friend Class clsAccessMake
                 strWhere.Append(" AND " & strTimeStampPrimary & "=" & Me.ParaOrinigalPrefix & strTimeStampPrimary)
             End If
         End If
-        ' Thrown when the condition text is empty, which happens when there is no primary key and
-        ' no timestamp term.
+        ' Thrown when the condition text is empty, which happens when there is no primary key; the
+        ' timestamp term only follows key terms.
         If strWhere.Length = 0 Then Throw New Exception("删除数据出错：" & p_FromData.QueryTableName & "没有主关键字，无法进行实体删除操作")
         strModule = "Delete From " & p_FromData.QueryTableName & strWhere.ToString
         oleCom.CommandText = strModule
@@ -386,7 +386,7 @@ Friend Class clsAccessMake
         End With
         If p_UseTimeStamp Then
             Dim strTimeStampPrimary As String = GetTimeStampField(p_FromData)
-            If strTimeStampPrimary <> "" Then
+            If strTimeStampPrimary <> "" AndAlso strWhere.Length > 0 Then
                 ' Same timestamp check as in delete. It must stay the last parameter because its
                 ' placeholder is last in the text.
                 oleCom.Parameters.Add(New Data.OleDb.OleDbParameter(Me.ParaOrinigalPrefix & strTimeStampPrimary, Data.OleDb.OleDbType.DBTimeStamp, 50, Data.ParameterDirection.Input, False, 0, 0, strTimeStampPrimary, DataRowVersion.Original, Nothing))

@@ -235,9 +235,9 @@ Friend MustInherit Class clsDBMake
 		Return l_FieldName
 	End Function
 	''' <summary>
-	''' Resolves a dictionary field name for Order By. A linked field resolves to its link
-	''' table's key column, not to its description column. The first match wins, and an unknown
-	''' name gives "".
+	''' Resolves a dictionary field name for Order By. A linked field resolves to the query
+	''' table's key column that links it, not to its description column, so no join is needed.
+	''' The first match wins, and an unknown name gives "".
 	''' </summary>
 	Protected Function GetFieldFullName(ByVal p_FieldName As String, ByVal p_FromData As clsDDClassInfoData) As String
 		If IsNoFormatValue(p_FieldName) Then
@@ -250,7 +250,7 @@ Friend MustInherit Class clsDBMake
 					If tblDDClassInfo.Rows(i).Item("LinkTableName").ToString = "" Then
 						Return p_FromData.QueryTableName & "." & tblDDClassInfo.Rows(i).Item("FieldName").ToString
 					Else
-						Return tblDDClassInfo.Rows(i).Item("LinkTableName").ToString & "." & tblDDClassInfo.Rows(i).Item("LinkTableKey").ToString
+						Return p_FromData.QueryTableName & "." & tblDDClassInfo.Rows(i).Item("TableKey").ToString
 					End If
 				End If
 			Next

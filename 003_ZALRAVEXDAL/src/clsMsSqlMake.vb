@@ -202,7 +202,7 @@ Class clsMsSqlMake
         Next
         If p_UseTimeStamp Then
             NameOfTimestamp = Me.GetTimeStampField(p_FromData)
-            If NameOfTimestamp <> "" Then
+            If NameOfTimestamp <> "" AndAlso l_Where.Length > 0 Then
                 l_Command.Parameters.Add(New SqlParameter(ParaOrinigalPrefix & NameOfTimestamp, SqlDbType.Timestamp, 50, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), NameOfTimestamp, DataRowVersion.Original, Nothing))
                 l_Where.Append(" AND " & NameOfTimestamp & "=" & ParaOrinigalPrefix & NameOfTimestamp)
             End If
@@ -278,7 +278,7 @@ Class clsMsSqlMake
         Next
         If p_UseTimeStamp Then
             NameOfTimestamp = Me.GetTimeStampField(p_FromData)
-            If NameOfTimestamp <> "" Then
+            If NameOfTimestamp <> "" AndAlso l_Where.Length > 0 Then
                 l_Command.Parameters.Add(New SqlParameter(ParaOrinigalPrefix & NameOfTimestamp, SqlDbType.Timestamp, 50, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), NameOfTimestamp, DataRowVersion.Original, Nothing))
                 l_Where.Append(" AND " & NameOfTimestamp & "=" & ParaOrinigalPrefix & NameOfTimestamp)
             End If

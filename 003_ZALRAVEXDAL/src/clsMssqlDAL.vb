@@ -965,9 +965,12 @@ Friend Class clsMssqlDAL
 
     Public Sub CommitTrans() Implements iDAL.CommitTrans
         If Not v_Trans Is Nothing Then
-            v_Trans.Commit()
-            v_Trans.Dispose()
-            v_Trans = Nothing
+            Try
+                v_Trans.Commit()
+            Finally
+                v_Trans.Dispose()
+                v_Trans = Nothing
+            End Try
         End If
         ' The connection is closed even when no transaction was pending.
         CloseConnection()
@@ -975,9 +978,12 @@ Friend Class clsMssqlDAL
 
     Public Sub RollbackTrans() Implements iDAL.RollbackTrans
         If Not v_Trans Is Nothing Then
-            v_Trans.Rollback()
-            v_Trans.Dispose()
-            v_Trans = Nothing
+            Try
+                v_Trans.Rollback()
+            Finally
+                v_Trans.Dispose()
+                v_Trans = Nothing
+            End Try
         End If
         ' The connection is closed even when no transaction was pending.
         CloseConnection()

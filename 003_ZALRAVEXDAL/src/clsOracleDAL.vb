@@ -770,18 +770,24 @@ Friend Class clsOracleDAL
     ''' </summary>
     Public Sub CommitTrans() Implements iDAL.CommitTrans
         If Not v_Trans Is Nothing Then
-            v_Trans.Commit()
-            v_Trans.Dispose()
-            v_Trans = Nothing
+            Try
+                v_Trans.Commit()
+            Finally
+                v_Trans.Dispose()
+                v_Trans = Nothing
+            End Try
         End If
         CloseConnection()
 
     End Sub
     Public Sub RollbackTrans() Implements iDAL.RollbackTrans
         If Not v_Trans Is Nothing Then
-            v_Trans.Rollback()
-            v_Trans.Dispose()
-            v_Trans = Nothing
+            Try
+                v_Trans.Rollback()
+            Finally
+                v_Trans.Dispose()
+                v_Trans = Nothing
+            End Try
         End If
         CloseConnection()
     End Sub

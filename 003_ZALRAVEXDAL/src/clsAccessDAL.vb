@@ -891,11 +891,12 @@ Friend Class clsAccessDAL
             End If
             strSQL = Me.DBMake.FunMakeSelect(Me.GetClassInfoDataByTableName(p_Data, strTableName), _
                     p_Where, p_Data)
-            If Not strSQL = "" Then
-                ' This assumes the statement starts with the six letters of "select". " TOP 1
-                ' " goes right after them, so the trial run returns at most one row. Example:
-                ' "select * from t" becomes "select TOP 1  * from t".
-                strSQL = strSQL.Insert(6, " TOP 1 ")
+            If Not strSQL = "" AndAlso p_Where.TopNum = 0 Then
+                ' This assumes the statement starts with the six letters of "select", or the 15
+                ' of "select distinct". " TOP 1 " goes right after them, so the trial run returns
+                ' at most one row; a TopNum of its own already limits it. Example: "select * from
+                ' t" becomes "select TOP 1  * from t".
+                strSQL = strSQL.Insert(If(strSQL.StartsWith("Select Distinct "), 15, 6), " TOP 1 ")
             End If
             strResult = Me.CheckSQL(strSQL)
         Catch MyException As Exception

@@ -908,11 +908,11 @@ Friend Class clsMssqlDAL
 
             '组合查询语句
             v_SQL = DBMake.FunMakeSelect(GetClassInfoDataByTableName(p_Data, v_TableName), p_Where, p_Data)
-            If v_SQL <> "" Then
-                ' Position 6 assumes the text starts with the six letters of "Select". For
-                ' example "Select a from t" becomes "Select TOP 1  a from t", so the check
-                ' reads at most one row.
-                v_SQL = v_SQL.Insert(6, " TOP 1 ")
+            If v_SQL <> "" AndAlso p_Where.TopNum = 0 Then
+                ' Position 6 assumes the text starts with the six letters of "Select", 15 with
+                ' "Select Distinct". For example "Select a from t" becomes "Select TOP 1  a from
+                ' t", so the check reads at most one row; a TopNum of its own already limits it.
+                v_SQL = v_SQL.Insert(If(v_SQL.StartsWith("Select Distinct "), 15, 6), " TOP 1 ")
             End If
 
             v_ReturnMsg = CheckSQL(v_SQL)

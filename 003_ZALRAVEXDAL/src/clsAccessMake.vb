@@ -223,7 +223,8 @@ Friend Class clsAccessMake
                         oleType = CType(.Item(intWhere).Item("FieldType"), OleDbType)
                         strValue1 = .Item(intWhere).Item("Value1").ToString
                         strValue2 = .Item(intWhere).Item("Value2").ToString
-                        ' The marker [_Null] in Value1 yields IS NOT NULL for NotEqual and IS NULL for any other operator.
+                        ' The marker [_Null] in Value1 yields IS NOT NULL for NotEqual and IS NULL for
+                        ' any other operator.
                         If strValue1 = "[_Null]" Then
                             strWhere.Append(" " & strPrefix & strFieldName & If(sqlOpera = SQLOperator.NotEqual, " IS NOT NULL ", " IS NULL "))
                         Else

@@ -1,11 +1,8 @@
-using Microsoft.VisualBasic;
-using Microsoft.VisualBasic.CompilerServices;
 using System.Collections.Generic;
 
 namespace ZALRAVEX.Query
 {
 	[System.Diagnostics.DebuggerNonUserCode()]
-	[OptionText()]
 	[System.CLSCompliant(true)]
 	public class clsSQLOperator : System.Data.DataSet
 	{
@@ -76,27 +73,27 @@ namespace ZALRAVEX.Query
             {
                 if (_NameDictionary == null)
                 {
-                    Dictionary<SQLOperator, string> _WithHelper = new Dictionary<SQLOperator, string>();
-                    _WithHelper.Add(SQLOperator.Equal, "=");
-                    _WithHelper.Add(SQLOperator.NotEqual, "<>");
-                    _WithHelper.Add(SQLOperator.Over, ">");
-                    _WithHelper.Add(SQLOperator.OverEqual, ">=");
-                    _WithHelper.Add(SQLOperator.Under, "<");
-                    _WithHelper.Add(SQLOperator.UnderEqual, "<=");
+                    Dictionary<SQLOperator, string> l_NameDictionary = new Dictionary<SQLOperator, string>();
+                    l_NameDictionary.Add(SQLOperator.Equal, "=");
+                    l_NameDictionary.Add(SQLOperator.NotEqual, "<>");
+                    l_NameDictionary.Add(SQLOperator.Over, ">");
+                    l_NameDictionary.Add(SQLOperator.OverEqual, ">=");
+                    l_NameDictionary.Add(SQLOperator.Under, "<");
+                    l_NameDictionary.Add(SQLOperator.UnderEqual, "<=");
                     // Non-symbol operators carry Chinese display names; these strings are what the
                     // Name column shows.
-                    _WithHelper.Add(SQLOperator.Between, "介于");
-                    _WithHelper.Add(SQLOperator.Like, "包含");
-                    _WithHelper.Add(SQLOperator.LikeLeft, "左包含");
-                    _WithHelper.Add(SQLOperator.LikeRight, "右包含");
-                    _WithHelper.Add(SQLOperator.In, "存在于");
-                    _WithHelper.Add(SQLOperator.NotIn, "不存在于");
-                    _WithHelper.Add(SQLOperator.And, "并且");
-                    _WithHelper.Add(SQLOperator.Or, "或者");
-                    _WithHelper.Add(SQLOperator.BracketLeft, "(");
-                    _WithHelper.Add(SQLOperator.BracketRight, ")");
-                    _WithHelper.Add(SQLOperator.Not, "不");
-                    _NameDictionary = _WithHelper;
+                    l_NameDictionary.Add(SQLOperator.Between, "介于");
+                    l_NameDictionary.Add(SQLOperator.Like, "包含");
+                    l_NameDictionary.Add(SQLOperator.LikeLeft, "左包含");
+                    l_NameDictionary.Add(SQLOperator.LikeRight, "右包含");
+                    l_NameDictionary.Add(SQLOperator.In, "存在于");
+                    l_NameDictionary.Add(SQLOperator.NotIn, "不存在于");
+                    l_NameDictionary.Add(SQLOperator.And, "并且");
+                    l_NameDictionary.Add(SQLOperator.Or, "或者");
+                    l_NameDictionary.Add(SQLOperator.BracketLeft, "(");
+                    l_NameDictionary.Add(SQLOperator.BracketRight, ")");
+                    l_NameDictionary.Add(SQLOperator.Not, "不");
+                    _NameDictionary = l_NameDictionary;
                 }
 
                 return _NameDictionary;

@@ -1,13 +1,10 @@
 using System;
-using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using System.Data;
-using System.Runtime.CompilerServices;
 
 namespace ZALRAVEX.Query
 {
 	[System.Diagnostics.DebuggerNonUserCode()]
-	[OptionText()]
 	[Serializable()]
 	[System.CLSCompliant(true)]
 	[System.ComponentModel.DesignerCategory("ZALRAVEX")]
@@ -37,8 +34,8 @@ namespace ZALRAVEX.Query
 		public clsWhere(bool p_MakeKey = true) : base()
 		{
 			this._TopNums = 0;
-			this.l_MakeKey = p_MakeKey;
-			this.subBuildDataTables(this.l_MakeKey);
+			this.v_MakeKey = p_MakeKey;
+			this.subBuildDataTables(this.v_MakeKey);
 		}
 		
 		private string _MappingName;
@@ -110,7 +107,7 @@ namespace ZALRAVEX.Query
 		}
 		private bool _UseDistinct;
 		
-		private bool l_MakeKey;
+		private bool v_MakeKey;
 		
 		#region " Defines Name Constants "
 		
@@ -220,16 +217,16 @@ namespace ZALRAVEX.Query
 		private int AddSpecialRow(SQLOperator p_Operator)
 		{
 			string l_ErrorMsg;
-			int l_SrotNo;
+			int l_SortNo;
 			DataRow l_Row;
 			DataTable l_tblWhere;
 			l_ErrorMsg = "";
 			// Order is the append order: each new row gets one more than the current maximum.
-			l_SrotNo = GetMaxSortNo() + 1;
+			l_SortNo = GetMaxSortNo() + 1;
 			l_tblWhere = Tables[TB_WHERE];
 			l_Row = l_tblWhere.NewRow();
 			l_Row[WHERE_WHEREID] = WHEREID;
-			l_Row[WHERE_SORTNO] = l_SrotNo;
+			l_Row[WHERE_SORTNO] = l_SortNo;
 			l_Row[WHERE_TABLENAME] = "";
 			l_Row[WHERE_FIELDNAME] = "";
 			l_Row[WHERE_OPERA] = (int)p_Operator;
@@ -237,7 +234,7 @@ namespace ZALRAVEX.Query
 			l_ErrorMsg = funCheckRow(l_Row);
 			if (l_ErrorMsg != "") { throw new Exception(l_ErrorMsg); }
 			l_tblWhere.Rows.Add(l_Row);
-			return l_SrotNo;
+			return l_SortNo;
 		}
 
 		/// <summary>
@@ -252,13 +249,11 @@ namespace ZALRAVEX.Query
 			l_MaxNo = 1;
 			if (l_tblWhere.Rows.Count > 0)
 			{
-				var _with1 = l_tblWhere;
-				int loopTo = (int)(_with1.Rows.Count - 1);
-				for (i = 0; i <= loopTo; i++)
+				for (i = 0; i <= l_tblWhere.Rows.Count - 1; i++)
 				{
 					// Conversions.ToInteger throws if a row's SortNo is DBNull.
-					if (Conversions.ToInteger(_with1.Rows[i][WHERE_SORTNO]) > l_MaxNo)
-						l_MaxNo = Conversions.ToInteger(_with1.Rows[i][WHERE_SORTNO]);
+					if (Conversions.ToInteger(l_tblWhere.Rows[i][WHERE_SORTNO]) > l_MaxNo)
+						l_MaxNo = Conversions.ToInteger(l_tblWhere.Rows[i][WHERE_SORTNO]);
 				}
 			}
 			l_tblWhere = null;
@@ -266,10 +261,10 @@ namespace ZALRAVEX.Query
 		}
             #region "check Sub"
 
-		//''' <summary>
-		//''' 檢查資料
-		//''' </summary>
-		//''' <param name="p_Row">資料Row</param>
+		/// <summary>
+		/// 檢查資料
+		/// </summary>
+		/// <param name="p_Row">資料Row</param>
 		private string funCheckRow(DataRow p_Row)
 		{
 			return "";
@@ -297,8 +292,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		public void AddOr()
@@ -309,8 +303,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		public void AddNot()
@@ -321,8 +314,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		public void AddBracketLeft()
@@ -333,8 +325,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		public void AddBracketRight()
@@ -345,8 +336,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		public int AddRow(SQLOperator p_Operator, string p_FieldName, string p_Value1, string p_Value2 = "")
@@ -371,8 +361,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		/// <summary>
@@ -418,17 +407,16 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 
 
-		///' <summary>
-		///' 增加Select列
-		///' </summary>
-		///' <param name="p_FieldName">欄位名稱，如果前面有Table名稱那會自動切掉，只取欄位名稱</param>
-		///' <param name="p_NewFieldName">重新命名Select欄位名稱，如果沒給〞〟那會使用p_FieldName的名稱</param>
+		/// <summary>
+		/// 增加Select列
+		/// </summary>
+		/// <param name="p_FieldName">欄位名稱，如果前面有Table名稱那會自動切掉，只取欄位名稱</param>
+		/// <param name="p_NewFieldName">重新命名Select欄位名稱，如果沒給〞〟那會使用p_FieldName的名稱</param>
 		public void AddSelectSpecialField(string p_FieldName, string p_NewFieldName = "")
 		{
 			if (string.IsNullOrEmpty(p_NewFieldName))
@@ -457,11 +445,11 @@ namespace ZALRAVEX.Query
 			AddSelectRow(p_FunctionName, p_FieldName, p_NewFieldName);
 
 		}
-		///' <summary>
-		///' 增加Select列
-		///' </summary>
-		///' <param name="p_FieldName">欄位名稱</param>
-		///' <param name="p_NewFieldName">重新命名Select欄位名稱，如果沒給〞〟那會使用p_FieldName的名稱</param>
+		/// <summary>
+		/// 增加Select列
+		/// </summary>
+		/// <param name="p_FieldName">欄位名稱</param>
+		/// <param name="p_NewFieldName">重新命名Select欄位名稱，如果沒給〞〟那會使用p_FieldName的名稱</param>
 		public void AddSelectField(string p_FieldName, string p_NewFieldName = "")
 		{
 			try
@@ -470,17 +458,16 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
-		//''' <summary>
-		//''' 增加Select列
-		//''' </summary>
-		//''' <param name="p_FieldName">欄位名稱</param>
-		//''' <param name="p_NewFieldName">重新命名Select欄位名稱，如果沒給〞〟那會使用p_FieldName的名稱</param>
-		//''' <param name="p_FunctionName">經過Sql的Function轉換這欄</param>
-		//''' <param name="p_UseDistinct">是否要作distinct欄位出現</param>
+		/// <summary>
+		/// 增加Select列
+		/// </summary>
+		/// <param name="p_FieldName">欄位名稱</param>
+		/// <param name="p_NewFieldName">重新命名Select欄位名稱，如果沒給〞〟那會使用p_FieldName的名稱</param>
+		/// <param name="p_FunctionName">經過Sql的Function轉換這欄</param>
+		/// <param name="p_UseDistinct">是否要作distinct欄位出現</param>
 		public void AddSelectAggregateField(AggregateFunction p_FunctionName, string p_FieldName, string p_NewFieldName, bool p_UseDistinct = false)
 		{
 			try
@@ -490,8 +477,7 @@ namespace ZALRAVEX.Query
 			}
 			catch (Exception ex)
 			{
-				Exception l_Ex = ex;
-				throw l_Ex;
+				throw ex;
 			}
 		}
 		#endregion
@@ -499,11 +485,11 @@ namespace ZALRAVEX.Query
 		
 		
           #region "複製Where物件"
-		//''' <summary>
-		//''' 複製一份Where條件（不含And、Or、Not及括號）。用來做Count時，不會給予OrderBy,Select條件
-		//''' </summary>
-		//''' <param name="p_Where">傳入clsWhere</param>
-		//''' <returns>複製好的clsWhere</returns>
+		/// <summary>
+		/// 複製一份Where條件（不含And、Or、Not及括號）。用來做Count時，不會給予OrderBy,Select條件
+		/// </summary>
+		/// <param name="p_Where">傳入clsWhere</param>
+		/// <returns>複製好的clsWhere</returns>
 		public static clsWhere GetSimpleWhere(clsWhere p_Where)
 		{
 			// Null input is returned as is, so callers must check the result for null.
@@ -514,49 +500,41 @@ namespace ZALRAVEX.Query
 			
 			DataTable tblWhere = l_objReWhere.Tables[TB_WHERE];
 			DataTable tblTmp = p_Where.Tables[TB_WHERE];
+			for (int i = 0; i <= tblTmp.Rows.Count - 1; i++)
 			{
-				var withBlock = tblTmp;
-				
-				int loopTo = (int)(withBlock.Rows.Count - 1);
-				for (int i = 0; i <= loopTo; i++)
+				try
 				{
-					try
+					SQLOperator l_OperatorID = (SQLOperator)Conversions.ToInteger(tblTmp.Rows[i][WHERE_OPERA]);
+					switch (l_OperatorID)
 					{
-						SQLOperator l_OperatorID = (SQLOperator)Conversions.ToInteger(withBlock.Rows[i][WHERE_OPERA]);
-						switch (l_OperatorID)
-						{
-							case SQLOperator.BracketLeft:
-							case SQLOperator.BracketRight:
-							case SQLOperator.And:
-							case SQLOperator.Or:
-							case SQLOperator.Not:
-								// Grouping and logical rows are dropped, so the copy holds only
-								// the comparison rows, with their SortNos kept and gaps where
-								// dropped rows were.
+						case SQLOperator.BracketLeft:
+						case SQLOperator.BracketRight:
+						case SQLOperator.And:
+						case SQLOperator.Or:
+						case SQLOperator.Not:
+							// Grouping and logical rows are dropped, so the copy holds only
+							// the comparison rows, with their SortNos kept and gaps where
+							// dropped rows were.
+							break;
+						default:
+							{
+								DataRow l_tmpRow = tblWhere.NewRow();
+								l_tmpRow[WHERE_FIELDNAME] = tblTmp.Rows[i][WHERE_FIELDNAME];
+								l_tmpRow[WHERE_FIELDTYPE] = tblTmp.Rows[i][WHERE_FIELDTYPE];
+								l_tmpRow[WHERE_OPERA] = tblTmp.Rows[i][WHERE_OPERA];
+								l_tmpRow[WHERE_OPERANAME] = tblTmp.Rows[i][WHERE_OPERANAME];
+								l_tmpRow[WHERE_SORTNO] = tblTmp.Rows[i][WHERE_SORTNO];
+								l_tmpRow[WHERE_TABLENAME] = tblTmp.Rows[i][WHERE_TABLENAME];
+								l_tmpRow[WHERE_VALUE1] = tblTmp.Rows[i][WHERE_VALUE1];
+								l_tmpRow[WHERE_VALUE2] = tblTmp.Rows[i][WHERE_VALUE2];
+								l_tmpRow[WHERE_WHEREID] = tblTmp.Rows[i][WHERE_WHEREID];
+								tblWhere.Rows.Add(l_tmpRow);
 								break;
-							default:
-								{
-									DataRow l_tmpRow = tblWhere.NewRow();
-									l_tmpRow["FieldName"] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i]["FieldName"]);
-									l_tmpRow[WHERE_FIELDTYPE] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i][WHERE_FIELDTYPE]);
-									l_tmpRow[WHERE_OPERA] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i][WHERE_OPERA]);
-									l_tmpRow[WHERE_OPERANAME] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i][WHERE_OPERANAME]);
-									l_tmpRow[WHERE_SORTNO] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i][WHERE_SORTNO]);
-									l_tmpRow["TableName"] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i]["TableName"]);
-									l_tmpRow[WHERE_VALUE1] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i][WHERE_VALUE1]);
-									l_tmpRow[WHERE_VALUE2] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i][WHERE_VALUE2]);
-									l_tmpRow["WhereID"] = RuntimeHelpers.GetObjectValue(withBlock.Rows[i]["WhereID"]);
-									tblWhere.Rows.Add(l_tmpRow);
-									break;
-								}
-						}
+							}
 					}
-					catch (Exception ex)
-					{
-						ProjectData.SetProjectError(ex);
-						Exception exTmp = ex;
-						ProjectData.ClearProjectError();
-					}
+				}
+				catch (Exception)
+				{
 				}
 			}
 			tblTmp = null;

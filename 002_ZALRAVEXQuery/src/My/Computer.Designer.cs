@@ -28,8 +28,7 @@ namespace ZALRAVEX.Query.My
 		{
 			get
 			{
-				MySettings instance = defaultInstance;
-				return instance;
+				return defaultInstance;
 			}
 		}
 	}

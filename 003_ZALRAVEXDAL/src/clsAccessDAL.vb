@@ -232,7 +232,6 @@ Friend Class clsAccessDAL
         ' Any failure is swallowed and the default DateTime (DateTime.MinValue) is returned,
         ' so callers cannot tell a failed query from a real value.
         Try
-            Dim blnOK As Boolean = False
             Dim MyCommand As OleDb.OleDbCommand = New OleDb.OleDbCommand(SQL_DATETIME, Me.Connection)
             With MyCommand
                 .CommandType = System.Data.CommandType.Text
@@ -1340,12 +1339,12 @@ Friend Class clsAccessDAL
                 intIndex = MyString.ToString().IndexOf("Left Outer Join".ToLower(), intIndex + 1)
                 intLOJCount += 1
             End While
-            Dim IsLOJFrist As Boolean
+            Dim IsLOJFirst As Boolean
             ''是先内连接还是先左关联
             If intIJ > 0 And intIJ < intLOJ Then
-                IsLOJFrist = False
+                IsLOJFirst = False
             Else
-                IsLOJFrist = True
+                IsLOJFirst = True
             End If
             If intLOJCount + intLOJCount > 1 Then
                 intCount = 0
@@ -1355,7 +1354,7 @@ Friend Class clsAccessDAL
                 ' bracket has already shifted one place right.
                 For I = 0 To intLOJCount - 1
                     intCount = MyString.ToString().IndexOf("Left Outer Join".ToLower(), intCount)
-                    If IsLOJFrist And I = 0 Then
+                    If IsLOJFirst And I = 0 Then
                         '不需要加()
                     Else
                         MyString.Insert(intCount - 1, ")")
@@ -1365,7 +1364,7 @@ Friend Class clsAccessDAL
                 intCount = 0
                 For I = 0 To intIJCount - 1
                     intCount = MyString.ToString().IndexOf("Inner Join".ToLower(), intCount)
-                    If Not IsLOJFrist And I = 0 Then
+                    If Not IsLOJFirst And I = 0 Then
                         '不需要加()
                     Else
                         MyString.Insert(intCount - 1, ")")
@@ -1378,7 +1377,7 @@ Friend Class clsAccessDAL
                 ' This walks back from the space before the first join, across the table name,
                 ' to the space in front of it. The opening brackets are inserted at that
                 ' point.
-                If IsLOJFrist Then
+                If IsLOJFirst Then
                     I = intLOJ - 1
                 Else
                     I = intIJ - 1

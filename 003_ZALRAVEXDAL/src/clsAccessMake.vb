@@ -10,7 +10,7 @@ Friend Class clsAccessMake
     Public Sub New()
         ' Parameters for original-version values get this prefix so they never clash with the @
         ' parameters that carry new values of the same field.
-        ParaOrinigalPrefix = "@Orinigal_"
+        ParaOriginalPrefix = "@Orinigal_"
         ParaPrefix = "@"
     End Sub
 
@@ -32,7 +32,7 @@ Friend Class clsAccessMake
         Dim strTimeStamp As String = ""
         ' Returns the first field whose type is DBTimeStamp, or an empty string when there is
         ' none. Callers treat the empty string as no timestamp check.
-        With CType(p_From, DataSet).Tables("zdDDClassInfo")
+        With p_From.Tables("zdDDClassInfo")
             Dim intTimeStamp As Integer
             For intTimeStamp = 0 To .Rows.Count - 1
                 If CInt(.Rows(intTimeStamp).Item("FieldType")) = OleDbType.DBTimeStamp Then
@@ -156,7 +156,7 @@ Friend Class clsAccessMake
             If IsDBStringType(CType(p_Type, Integer)) Then
                 p_Value = p_Value.Replace("'", "''")
                 Select Case p_Operator
-                    Case SQLOperator.In, SQLOperator.Notin
+                    Case SQLOperator.In, SQLOperator.NotIn
                         ' Items are not trimmed, so "a, b" gives ('a',' b').
                         p_Value = "('" & p_Value.Replace(",", "','") & "')"
                     Case SQLOperator.Like
@@ -174,7 +174,7 @@ Friend Class clsAccessMake
                 ' checked first. An invalid item throws ArgumentException.
                 Me.CheckWhereValue(p_Type, p_Value)
                 Select Case p_Operator
-                    Case SQLOperator.In, SQLOperator.Notin
+                    Case SQLOperator.In, SQLOperator.NotIn
                         ' For example, "1,2" becomes (1,2).
                         p_Value = "(" & p_Value & ")"
                     Case Else
@@ -200,7 +200,7 @@ Friend Class clsAccessMake
         Dim strValue1 As String
         Dim strValue2 As String
 
-        With New DataView(CType(p_Where, DataSet).Tables("tblWhere"))
+        With New DataView(p_Where.Tables("tblWhere"))
             .Sort = "SortNo"
             For intWhere = 0 To .Count - 1
                 sqlOpera = CType(.Item(intWhere).Item("Opera"), SQLOperator)
@@ -271,14 +271,14 @@ Friend Class clsAccessMake
         Dim oleType As System.Data.OleDb.OleDbType
         Dim intType As Integer
         Dim oleCom As New OleDbCommand
-        Dim strPKView As New DataView((CType(p_FromData, DataSet)).Tables("zdDDClassInfo"))
-        strPKView.RowFilter = "IsPrimary=" & 1
-        strPKView.Sort = "SortNo"
-        With strPKView
+        Dim dvPKFields As New DataView(p_FromData.Tables("zdDDClassInfo"))
+        dvPKFields.RowFilter = "IsPrimary=" & YesNo.Yes
+        dvPKFields.Sort = "SortNo"
+        With dvPKFields
             Dim intCount As Integer
             For intCount = 0 To .Count - 1
                 strFieldName = .Item(intCount).Item("FieldName").ToString
-                strOriFieldName = Me.ParaOrinigalPrefix & strFieldName
+                strOriFieldName = Me.ParaOriginalPrefix & strFieldName
                 intType = CType(.Item(intCount).Item("FieldType"), Integer)
                 strFieldLen = .Item(intCount).Item("FieldLen").ToString
                 oleType = CType(intType, Data.OleDb.OleDbType)
@@ -303,8 +303,8 @@ Friend Class clsAccessMake
                 ' The timestamp term comes after the key terms and compares against the value as
                 ' loaded. A row changed since loading matches nothing, and the delete affects zero
                 ' rows.
-                oleCom.Parameters.Add(New Data.OleDb.OleDbParameter(Me.ParaOrinigalPrefix & strTimeStampPrimary, Data.OleDb.OleDbType.DBTimeStamp, 50, Data.ParameterDirection.Input, False, 0, 0, strTimeStampPrimary, DataRowVersion.Original, Nothing))
-                strWhere.Append(" AND " & strTimeStampPrimary & "=" & Me.ParaOrinigalPrefix & strTimeStampPrimary)
+                oleCom.Parameters.Add(New Data.OleDb.OleDbParameter(Me.ParaOriginalPrefix & strTimeStampPrimary, Data.OleDb.OleDbType.DBTimeStamp, 50, Data.ParameterDirection.Input, False, 0, 0, strTimeStampPrimary, DataRowVersion.Original, Nothing))
+                strWhere.Append(" AND " & strTimeStampPrimary & "=" & Me.ParaOriginalPrefix & strTimeStampPrimary)
             End If
         End If
         ' Thrown when the condition text is empty, which happens when there is no primary key; the
@@ -327,11 +327,11 @@ Friend Class clsAccessMake
         Dim intCount As Integer '记录序号
         Dim oleCom As New OleDbCommand
         Dim blnCheck As Boolean
-        Dim dvFields As New DataView((CType(p_FromData, DataSet)).Tables("zdDDClassInfo"))
+        Dim dvFields As New DataView(p_FromData.Tables("zdDDClassInfo"))
         ' The Set list leaves out linked fields, identity columns, the timestamp field and the
         ' creation-date field. The update-date field stays, so every update writes it. With no
         ' timestamp field, the filter compares against an empty name.
-        dvFields.RowFilter = "LinkTableName='' AND IsIdentity=" & 0 & " AND FieldName<>'" & GetTimeStampField(p_FromData) & "'" & " AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
+        dvFields.RowFilter = "LinkTableName='' AND IsIdentity=" & YesNo.No & " AND FieldName<>'" & GetTimeStampField(p_FromData) & "'" & " AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
         dvFields.Sort = "SortNo"
         With dvFields
             For intCount = 0 To .Count - 1
@@ -363,13 +363,13 @@ Friend Class clsAccessMake
                 End If
             Next
         End With
-        Dim strPKView As New DataView((CType(p_FromData, DataSet)).Tables("zdDDClassInfo")) '必须以主键条件进行更新
-        strPKView.RowFilter = "IsPrimary=" & 1
-        strPKView.Sort = "SortNo"
-        With strPKView
+        Dim dvPKFields As New DataView(p_FromData.Tables("zdDDClassInfo")) '必须以主键条件进行更新
+        dvPKFields.RowFilter = "IsPrimary=" & YesNo.Yes
+        dvPKFields.Sort = "SortNo"
+        With dvPKFields
             For intCount = 0 To .Count - 1
                 strFieldName = .Item(intCount).Item("FieldName").ToString
-                strFieldValue = Me.ParaOrinigalPrefix & strFieldName
+                strFieldValue = Me.ParaOriginalPrefix & strFieldName
                 intType = CType(.Item(intCount).Item("FieldType"), Integer)
                 strFieldLen = .Item(intCount).Item("FieldLen").ToString
                 oleType = CType(intType, System.Data.OleDb.OleDbType)
@@ -390,8 +390,8 @@ Friend Class clsAccessMake
             If strTimeStampPrimary <> "" AndAlso strWhere.Length > 0 Then
                 ' Same timestamp check as in delete. It must stay the last parameter because its
                 ' placeholder is last in the text.
-                oleCom.Parameters.Add(New Data.OleDb.OleDbParameter(Me.ParaOrinigalPrefix & strTimeStampPrimary, Data.OleDb.OleDbType.DBTimeStamp, 50, Data.ParameterDirection.Input, False, 0, 0, strTimeStampPrimary, DataRowVersion.Original, Nothing))
-                strWhere.Append(" AND " & strTimeStampPrimary & "=" & Me.ParaOrinigalPrefix & strTimeStampPrimary)
+                oleCom.Parameters.Add(New Data.OleDb.OleDbParameter(Me.ParaOriginalPrefix & strTimeStampPrimary, Data.OleDb.OleDbType.DBTimeStamp, 50, Data.ParameterDirection.Input, False, 0, 0, strTimeStampPrimary, DataRowVersion.Original, Nothing))
+                strWhere.Append(" AND " & strTimeStampPrimary & "=" & Me.ParaOriginalPrefix & strTimeStampPrimary)
             End If
         End If
         If strWhere.Length = 0 Then Throw New Exception("更新数据出错：" & p_FromData.QueryTableName & "没有主关键字，无法进行实体更新操作")
@@ -415,10 +415,10 @@ Friend Class clsAccessMake
         Dim intCount As Integer
         Dim oleCom As New OleDbCommand
         Dim blnCheck As Boolean '是否检查字段能在DataSet里匹配上
-        Dim dvFields As New DataView((CType(p_FromData, DataSet)).Tables("zdDDClassInfo"))
+        Dim dvFields As New DataView(p_FromData.Tables("zdDDClassInfo"))
         ' Insert also leaves out the update-date and creation-date fields, along with linked,
         ' identity and timestamp fields, so this command never writes them.
-        dvFields.RowFilter = "LinkTableName='' AND IsIdentity=" & 0 & " AND FieldName<>'" & GetTimeStampField(p_FromData) & "'" & " AND FieldName<>'" & clsDBMake.UpdateDTFieldName & "'" & " AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
+        dvFields.RowFilter = "LinkTableName='' AND IsIdentity=" & YesNo.No & " AND FieldName<>'" & GetTimeStampField(p_FromData) & "'" & " AND FieldName<>'" & clsDBMake.UpdateDTFieldName & "'" & " AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
         dvFields.Sort = "SortNo"
         With dvFields
             For intCount = 0 To .Count - 1

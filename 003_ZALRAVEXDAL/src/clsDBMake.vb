@@ -27,17 +27,17 @@ Friend MustInherit Class clsDBMake
 	''' Prefix for parameters holding a row's original key and timestamp values, used only in
 	''' Where clauses built from the dictionary.
 	''' </summary>
-	Private _ParaOrinigalPrefix As String
+	Private _ParaOriginalPrefix As String
 	''' <summary>
 	''' Prefix for parameters holding new values in Insert Values and Update Set.
 	''' </summary>
 	Private _ParaPrefix As String
-	Protected Property ParaOrinigalPrefix() As String
+	Protected Property ParaOriginalPrefix() As String
 		Get
-			Return _ParaOrinigalPrefix
+			Return _ParaOriginalPrefix
 		End Get
 		Set(ByVal value As String)
-			_ParaOrinigalPrefix = value
+			_ParaOriginalPrefix = value
 		End Set
 	End Property
 	Protected Property ParaPrefix() As String
@@ -265,7 +265,6 @@ Friend MustInherit Class clsDBMake
 	''' this must run first.
 	''' </summary>
 	Protected Sub FormatSQLWhere(ByVal p_FromData As clsDDClassInfoData, ByVal p_Where As clsWhere)
-		Dim l_Where As String = ""
 		Dim i As Integer, j As Integer
 		Dim l_FieldName As String
 		Dim tblDDClassInfo As DataTable
@@ -463,7 +462,7 @@ Friend MustInherit Class clsDBMake
 					' right side shaped by the main key's field type.
 					Dim l_TableKey() As String = l_DDTableInfo.Rows(i).Item("TableKey").ToString.Split("|"c)
 					Dim l_LinkTableKey() As String = l_DDTableInfo.Rows(i).Item("LinkTableKey").ToString.Split("|"c)
-					Dim l_LinkDes As String = l_DDTableInfo.Rows(i).Item("LinkCondition").ToString
+					Dim l_LinkCondition As String = l_DDTableInfo.Rows(i).Item("LinkCondition").ToString
 					Dim l_FieldType As Integer
 
 					sb.Append(" " & SQL_LEFT_OUTER_JOIN & " " & l_LinkTableName & " on")
@@ -483,8 +482,8 @@ Friend MustInherit Class clsDBMake
 						End If
 					Next
 					' LinkCondition is appended verbatim as an extra join condition.
-					If Not (l_LinkDes = "") Then
-						sb.Append(" And " & l_LinkDes)
+					If Not (l_LinkCondition = "") Then
+						sb.Append(" And " & l_LinkCondition)
 					End If
 				End If
 			End If
@@ -502,14 +501,14 @@ Friend MustInherit Class clsDBMake
 		Dim l_FieldName As String
 		Dim sb As New StringBuilder
 		Dim DV As New DataView(p_FromData.zdDDClassInfo)
-		DV.RowFilter = "IsPrimary=" & CStr(1)
+		DV.RowFilter = "IsPrimary=" & YesNo.Yes
 		DV.Sort = "SortNo"
 		For i = 0 To DV.Count - 1
 			l_FieldName = DV(i).Item("FieldName").ToString
 			If i = 0 Then
-				sb.Append(" Where " & l_FieldName & "=" & Me.ParaOrinigalPrefix & l_FieldName)
+				sb.Append(" Where " & l_FieldName & "=" & Me.ParaOriginalPrefix & l_FieldName)
 			Else
-				sb.Append(" AND " & l_FieldName & "=" & Me.ParaOrinigalPrefix & l_FieldName)
+				sb.Append(" AND " & l_FieldName & "=" & Me.ParaOriginalPrefix & l_FieldName)
 			End If
 		Next
 		' The timestamp is added only when there is at least one key and the dialect names a
@@ -518,7 +517,7 @@ Friend MustInherit Class clsDBMake
 			If p_UseTimeStamp Then
 				Dim l_TScol As String = Me.GetTimeStampField(p_FromData)
 				If l_TScol <> "" Then
-					sb.Append(" AND " & l_TScol & "=" & Me.ParaOrinigalPrefix & l_TScol)
+					sb.Append(" AND " & l_TScol & "=" & Me.ParaOriginalPrefix & l_TScol)
 				End If
 			End If
 		End If

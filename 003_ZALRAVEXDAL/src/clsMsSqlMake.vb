@@ -8,7 +8,7 @@ Imports ZALRAVEX.DD
 Class clsMsSqlMake
     Inherits clsDBMake
     Sub New()
-        ParaOrinigalPrefix = "@Orinigal_"
+        ParaOriginalPrefix = "@Orinigal_"
         ParaPrefix = "@"
     End Sub
 #Region "过程公共方法"
@@ -28,7 +28,7 @@ Class clsMsSqlMake
         With p_From.Tables("zdDDClassInfo")
             Dim i As Integer
             For i = 0 To .Rows.Count - 1
-                If CInt(.Rows(i).Item("FieldType")) = 19 Then
+                If CInt(.Rows(i).Item("FieldType")) = SqlDbType.Timestamp Then
                     Return .Rows(i).Item("FieldName").ToString
                 End If
             Next
@@ -135,7 +135,7 @@ Class clsMsSqlMake
                     If IsIncludeAs(l_DataView(i).Item("FieldName").ToString) Then
                         l_TableName = ""
                     End If
-                    l_FieldName = GetFieldNameForWhere(CStr(l_DataView(i).Item("FieldName").ToString)) '添加where条件时字段Desc
+                    l_FieldName = GetFieldNameForWhere(l_DataView(i).Item("FieldName").ToString) '添加where条件时字段Desc
                     l_FieldType = CInt(l_DataView(i).Item("FieldType"))
                     Dim l_ValueA As String = l_DataView(i).Item("Value1").ToString
                     Dim l_ValueB As String = l_DataView(i).Item("Value2").ToString
@@ -176,35 +176,35 @@ Class clsMsSqlMake
         Dim l_FieldLen As String
         Dim l_FieldType As SqlDbType
         Dim l_FieldTypeInt As Integer
-        Dim l_OrinilFieldName As String
+        Dim l_OriginalFieldName As String
         Dim l_Where As New System.Text.StringBuilder
         Dim NameOfTimestamp As String
         l_FieldName = ""
-        l_OrinilFieldName = ""
+        l_OriginalFieldName = ""
         Dim l_Command As New SqlClient.SqlCommand
         Dim l_DataView As New DataView(p_FromData.Tables("zdDDClassInfo"))
-        l_DataView.RowFilter = "IsPrimary=" & 1
+        l_DataView.RowFilter = "IsPrimary=" & YesNo.Yes
         l_DataView.Sort = "SortNo"
         Dim i As Integer
         For i = 0 To l_DataView.Count - 1
             l_FieldName = l_DataView(i).Item("FieldName").ToString
-            l_OrinilFieldName = ParaOrinigalPrefix & l_FieldName
+            l_OriginalFieldName = ParaOriginalPrefix & l_FieldName
             l_FieldTypeInt = CInt(l_DataView(i).Item("FieldType"))
             l_FieldLen = l_DataView(i).Item("FieldLen").ToString
             l_FieldType = CType(l_FieldTypeInt, SqlDbType)
             l_FieldLen = GetFieldLen(l_FieldType, l_FieldLen)
-            l_Command.Parameters.Add(New SqlParameter(l_OrinilFieldName, l_FieldType, CInt(l_FieldLen), ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), l_FieldName, DataRowVersion.Original, Nothing))
+            l_Command.Parameters.Add(New SqlParameter(l_OriginalFieldName, l_FieldType, CInt(l_FieldLen), ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), l_FieldName, DataRowVersion.Original, Nothing))
             If i = 0 Then
-                l_Where.Append(" Where " & l_FieldName & "=" & l_OrinilFieldName)
+                l_Where.Append(" Where " & l_FieldName & "=" & l_OriginalFieldName)
             Else
-                l_Where.Append(" AND " & l_FieldName & "=" & l_OrinilFieldName)
+                l_Where.Append(" AND " & l_FieldName & "=" & l_OriginalFieldName)
             End If
         Next
         If p_UseTimeStamp Then
             NameOfTimestamp = Me.GetTimeStampField(p_FromData)
             If NameOfTimestamp <> "" AndAlso l_Where.Length > 0 Then
-                l_Command.Parameters.Add(New SqlParameter(ParaOrinigalPrefix & NameOfTimestamp, SqlDbType.Timestamp, 50, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), NameOfTimestamp, DataRowVersion.Original, Nothing))
-                l_Where.Append(" AND " & NameOfTimestamp & "=" & ParaOrinigalPrefix & NameOfTimestamp)
+                l_Command.Parameters.Add(New SqlParameter(ParaOriginalPrefix & NameOfTimestamp, SqlDbType.Timestamp, 50, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), NameOfTimestamp, DataRowVersion.Original, Nothing))
+                l_Where.Append(" AND " & NameOfTimestamp & "=" & ParaOriginalPrefix & NameOfTimestamp)
             End If
         End If
         If l_Where.Length = 0 Then
@@ -218,34 +218,34 @@ Class clsMsSqlMake
     Public Function FunMakeUpdateCommand(ByVal p_Data As DataSet, ByVal p_FromData As ZALRAVEX.DD.clsDDClassInfoData, Optional ByVal p_UseTimeStamp As Boolean = False) As SqlClient.SqlCommand
         Dim l_Sql As String = ""
         Dim l_FieldName As String
-        Dim bExitField As Boolean
+        Dim bExistField As Boolean
         Dim l_FieldLen As String
         Dim l_FieldType As SqlDbType
         Dim l_FieldTypeInt As Integer
         Dim l_ValueName As String
         Dim l_Where As New System.Text.StringBuilder
         Dim l_FieldsValue As New System.Text.StringBuilder
-        Dim l_OrinilFieldName As String
+        Dim l_OriginalFieldName As String
         Dim NameOfTimestamp As String
         l_FieldName = ""
         l_ValueName = ""
 
         Dim l_Command As New SqlClient.SqlCommand
         Dim l_DataView As New DataView(p_FromData.Tables("zdDDClassInfo"))
-        l_DataView.RowFilter = "LinkTableName='' AND IsIdentity=" & 0 & " AND FieldName<>'" & Me.GetTimeStampField(p_FromData) & "' AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
+        l_DataView.RowFilter = "LinkTableName='' AND IsIdentity=" & YesNo.No & " AND FieldName<>'" & Me.GetTimeStampField(p_FromData) & "' AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
         l_DataView.Sort = "SortNo"
         Dim i As Integer
         Dim j As Integer
         For i = 0 To l_DataView.Count - 1
             l_FieldName = l_DataView(i).Item("FieldName").ToString
-            bExitField = False
+            bExistField = False
             For j = 0 To p_Data.Tables(p_FromData.QueryTableName).Columns.Count - 1
                 If p_Data.Tables(p_FromData.QueryTableName).Columns(j).ColumnName = l_FieldName Then
-                    bExitField = True
+                    bExistField = True
                     Exit For
                 End If
             Next
-            If bExitField Then
+            If bExistField Then
                 l_ValueName = ParaPrefix & l_FieldName
                 l_FieldTypeInt = CInt(l_DataView(i).Item("FieldType"))
                 l_FieldType = CType(l_FieldTypeInt, SqlDbType)
@@ -260,27 +260,27 @@ Class clsMsSqlMake
             End If
         Next
         l_DataView = New DataView(p_FromData.Tables("zdDDClassInfo"))
-        l_DataView.RowFilter = "IsPrimary=" & 1
+        l_DataView.RowFilter = "IsPrimary=" & YesNo.Yes
         l_DataView.Sort = "SortNo"
         For i = 0 To l_DataView.Count - 1
             l_FieldName = l_DataView(i).Item("FieldName").ToString
-            l_OrinilFieldName = ParaOrinigalPrefix & l_FieldName
+            l_OriginalFieldName = ParaOriginalPrefix & l_FieldName
             l_FieldTypeInt = CInt(l_DataView(i).Item("FieldType"))
             l_FieldLen = l_DataView(i).Item("FieldLen").ToString
             l_FieldType = CType(l_FieldTypeInt, SqlDbType)
             l_FieldLen = GetFieldLen(l_FieldType, l_FieldLen)
-            l_Command.Parameters.Add(New SqlParameter(l_OrinilFieldName, l_FieldType, CInt(l_FieldLen), ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), l_FieldName, DataRowVersion.Original, Nothing))
+            l_Command.Parameters.Add(New SqlParameter(l_OriginalFieldName, l_FieldType, CInt(l_FieldLen), ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), l_FieldName, DataRowVersion.Original, Nothing))
             If i = 0 Then
-                l_Where.Append(" Where " & l_FieldName & "=" & l_OrinilFieldName)
+                l_Where.Append(" Where " & l_FieldName & "=" & l_OriginalFieldName)
             Else
-                l_Where.Append(" AND " & l_FieldName & "=" & l_OrinilFieldName)
+                l_Where.Append(" AND " & l_FieldName & "=" & l_OriginalFieldName)
             End If
         Next
         If p_UseTimeStamp Then
             NameOfTimestamp = Me.GetTimeStampField(p_FromData)
             If NameOfTimestamp <> "" AndAlso l_Where.Length > 0 Then
-                l_Command.Parameters.Add(New SqlParameter(ParaOrinigalPrefix & NameOfTimestamp, SqlDbType.Timestamp, 50, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), NameOfTimestamp, DataRowVersion.Original, Nothing))
-                l_Where.Append(" AND " & NameOfTimestamp & "=" & ParaOrinigalPrefix & NameOfTimestamp)
+                l_Command.Parameters.Add(New SqlParameter(ParaOriginalPrefix & NameOfTimestamp, SqlDbType.Timestamp, 50, ParameterDirection.Input, False, CType(0, Byte), CType(0, Byte), NameOfTimestamp, DataRowVersion.Original, Nothing))
+                l_Where.Append(" AND " & NameOfTimestamp & "=" & ParaOriginalPrefix & NameOfTimestamp)
             End If
         End If
         If l_Where.Length = 0 Then
@@ -294,7 +294,7 @@ Class clsMsSqlMake
     Public Function FunMakeInsertCommand(ByVal p_Data As DataSet, ByVal p_FromData As ZALRAVEX.DD.clsDDClassInfoData) As SqlClient.SqlCommand
         Dim l_Sql As String = ""
         Dim l_FieldName As String = ""
-        Dim bExitField As Boolean
+        Dim bExistField As Boolean
         Dim l_FieldLen As String
         Dim l_FieldType As SqlDbType
         Dim l_FieldTypeInt As String
@@ -303,20 +303,20 @@ Class clsMsSqlMake
         Dim l_FieldsValue As New StringBuilder
         Dim l_Command As New SqlClient.SqlCommand
         Dim l_DataView As New DataView(p_FromData.Tables("zdDDClassInfo"))
-        l_DataView.RowFilter = "LinkTableName='' AND IsIdentity=" & 0 & " AND FieldName<>'" & Me.GetTimeStampField(p_FromData) & "' AND FieldName<>'" & clsDBMake.UpdateDTFieldName & "' AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
+        l_DataView.RowFilter = "LinkTableName='' AND IsIdentity=" & YesNo.No & " AND FieldName<>'" & Me.GetTimeStampField(p_FromData) & "' AND FieldName<>'" & clsDBMake.UpdateDTFieldName & "' AND FieldName<>'" & clsDBMake.CreateDTFieldName & "'"
         l_DataView.Sort = "SortNo"
         Dim i As Integer
         Dim j As Integer
         For i = 0 To l_DataView.Count - 1
             l_FieldName = l_DataView(i).Item("FieldName").ToString
-            bExitField = False
+            bExistField = False
             For j = 0 To p_Data.Tables(p_FromData.QueryTableName).Columns.Count - 1
                 If p_Data.Tables(p_FromData.QueryTableName).Columns(j).ColumnName = l_FieldName Then
-                    bExitField = True
+                    bExistField = True
                     Exit For
                 End If
             Next
-            If bExitField Then
+            If bExistField Then
                 l_ValueName = ParaPrefix & l_FieldName
 
                 l_FieldTypeInt = l_DataView(i).Item("FieldType").ToString

@@ -205,12 +205,8 @@ Friend Class clsMssqlDAL
     End Function
 
     Public Function GetDBTime() As Date Implements iDAL.GetDBTime
-        Dim bolFlag As Boolean
-
         Try
             Try
-                bolFlag = False
-
                 Dim CmdDate As New SqlCommand(SQL_DATETIME, CType(Connection, SqlConnection))
                 With CmdDate
                     .CommandType = CommandType.Text

@@ -111,7 +111,7 @@ Friend Class clsOracleDAL
         Try
             Try
                 '参数格式化,主要是用:代替@
-                FormartParaPackage(p_DataPara)
+                FormatParaPackage(p_DataPara)
                 strSQL = p_DataPara.CommandText
                 If Not p_DataPara.ParaList Is Nothing Then
                     For I As Integer = 0 To p_DataPara.ParaList.Length - 1
@@ -165,7 +165,7 @@ Friend Class clsOracleDAL
         Dim strSQL As String = ""
         Try
             Try
-                FormartParaPackage(p_DataPara)
+                FormatParaPackage(p_DataPara)
                 strSQL = p_DataPara.CommandText
                 Dim tSelectCommand As New OracleClient.OracleCommand(p_DataPara.CommandText, CType(Connection, OracleClient.OracleConnection))
                 With tSelectCommand
@@ -200,7 +200,6 @@ Friend Class clsOracleDAL
         Dim ReturnTime As Date
         Try
             Try
-                Dim UseTrans As Boolean = False
                 Dim tDbTimeCommand As New OracleClient.OracleCommand(SQL_DATETIME, CType(Connection, OracleClient.OracleConnection))
                 With tDbTimeCommand
                     .CommandType = CommandType.Text
@@ -538,7 +537,7 @@ Friend Class clsOracleDAL
         Try
             Try
                 Dim tTableName As String
-                Dim HavaData As Boolean
+                Dim HaveData As Boolean
                 If p_Data Is Nothing Then Throw New Exception("更新数据出错：实体没有实例化")
                 If p_TableName = "" Then
                     tTableName = GetTableName(p_Data, Nothing)
@@ -552,7 +551,7 @@ Friend Class clsOracleDAL
                     strSQL = " | " & tCommand.CommandText
                     tCommand.Connection = CType(Connection, OracleClient.OracleConnection)
                     v_Adapter.InsertCommand = tCommand
-                    HavaData = True
+                    HaveData = True
                 End If
                 If GetRowCountByState(p_Data.Tables(tTableName), DataViewRowState.ModifiedCurrent) > 0 Then
                     ' Runs before the update command is built and before Update, so the stamped
@@ -562,17 +561,17 @@ Friend Class clsOracleDAL
                     strSQL = strSQL & " | " & tCommand.CommandText
                     tCommand.Connection = CType(Connection, OracleClient.OracleConnection)
                     v_Adapter.UpdateCommand = tCommand
-                    HavaData = True
+                    HaveData = True
                 End If
                 If GetRowCountByState(p_Data.Tables(tTableName), DataViewRowState.Deleted) > 0 Then
                     Dim tCommand As OracleClient.OracleCommand = DBMake.FunMakeDeleteCommand(tDDClassInfoData, p_UseTimeStamp)
                     strSQL = strSQL & " | " & tCommand.CommandText
                     tCommand.Connection = CType(Connection, OracleClient.OracleConnection)
                     v_Adapter.DeleteCommand = tCommand
-                    HavaData = True
+                    HaveData = True
                 End If
                 ' Fails when the table has no added, modified or deleted rows.
-                If Not HavaData Then
+                If Not HaveData Then
                     Throw New Exception("更新数据出错：找不到添加、更新、删除行")
                 End If
                 With v_Adapter
@@ -994,7 +993,7 @@ Friend Class clsOracleDAL
                 Return OracleClient.OracleType.VarChar
         End Select
     End Function
-    Private Sub FormartParaPackage(ByVal p_DataPara As clsParaPackage)
+    Private Sub FormatParaPackage(ByVal p_DataPara As clsParaPackage)
         If p_DataPara Is Nothing Then Exit Sub
         If Not p_DataPara.ParaList Is Nothing Then
             For I As Integer = 0 To p_DataPara.ParaList.Length - 1

@@ -10,7 +10,7 @@ Friend Class clsOracleMake
     Inherits clsDBMake
     Private Const PARA_USE_STAMPTIME = "p_Use_TimeStamp"
     Public Sub New()
-        ParaOrinigalPrefix = "p_Orinigal_"
+        ParaOriginalPrefix = "p_Orinigal_"
         ParaPrefix = "p"
     End Sub
 
@@ -135,12 +135,11 @@ Friend Class clsOracleMake
         Dim l_sql As New StringBuilder
         Dim l_Data As New DataView(p_Where.Tables("tblWhere"))
         l_Data.Sort = "SortNo"
-        Dim lp_DataCol As DataView = l_Data
         Dim l_Index As Integer
         Dim l_Opera As SQLOperator
-        For l_Index = 0 To lp_DataCol.Count - 1
+        For l_Index = 0 To l_Data.Count - 1
             '取得操作符
-            l_Opera = CType(lp_DataCol(l_Index)("Opera"), SQLOperator)
+            l_Opera = CType(l_Data(l_Index)("Opera"), SQLOperator)
             Dim l_sqlOpera As String = GetOperator(l_Opera)
 
 
@@ -154,14 +153,14 @@ Friend Class clsOracleMake
                         l_sql.Append(" " & l_sqlOpera)
                     End If
                 Case Else
-                    Dim l_TableName As String = lp_DataCol(l_Index)("TableName").ToString
+                    Dim l_TableName As String = l_Data(l_Index)("TableName").ToString
                     If l_TableName <> "" Then l_TableName &= "."
-                    If IsIncludeAs(lp_DataCol(l_Index)("FieldName").ToString) Then l_TableName = ""
-                    Dim l_SQLField As String = GetFieldNameForWhere(lp_DataCol(l_Index)("FieldName").ToString)
-                    Dim l_SQLFieldType As OracleClient.OracleType = CType(lp_DataCol(l_Index)("FieldType"), OracleClient.OracleType)
+                    If IsIncludeAs(l_Data(l_Index)("FieldName").ToString) Then l_TableName = ""
+                    Dim l_SQLField As String = GetFieldNameForWhere(l_Data(l_Index)("FieldName").ToString)
+                    Dim l_SQLFieldType As OracleClient.OracleType = CType(l_Data(l_Index)("FieldType"), OracleClient.OracleType)
 
-                    Dim l_Value1 As String = lp_DataCol(l_Index)("Value1").ToString
-                    Dim l_Value2 As String = lp_DataCol(l_Index)("Value2").ToString
+                    Dim l_Value1 As String = l_Data(l_Index)("Value1").ToString
+                    Dim l_Value2 As String = l_Data(l_Index)("Value2").ToString
                     If l_Value1 = "[_Null]" Then
                         l_sql.Append(" " & l_TableName & l_SQLField & If(l_Opera = SQLOperator.NotEqual, " IS NOT NULL ", " IS NULL "))
                     Else
@@ -174,7 +173,7 @@ Friend Class clsOracleMake
                             Case SQLOperator.Equal, SQLOperator.NotEqual, SQLOperator.Over, SQLOperator.OverEqual, SQLOperator.Under, SQLOperator.UnderEqual
                                 If l_SQLFieldType = OracleClient.OracleType.DateTime Then
                                     Dim l_Name As String = l_TableName & l_SQLField
-                                    Dim l_Value As String = lp_DataCol(l_Index)("Value1").ToString
+                                    Dim l_Value As String = l_Data(l_Index)("Value1").ToString
                                     FormatFieldAndValueByDatetimeValue(l_Name, l_Value)
                                     l_sql.Append(" " & l_Name & " " & l_sqlOpera & " " & l_Value)
                                 Else
@@ -188,7 +187,7 @@ Friend Class clsOracleMake
             End Select
 
         Next
-        lp_DataCol = Nothing
+        l_Data = Nothing
         Return l_sql.ToString
     End Function
     Public Function FunMakeDeleteCommand(ByVal p_FromData As clsDDClassInfoData, _
@@ -208,7 +207,7 @@ Friend Class clsOracleMake
             If .Count = 0 AndAlso Not p_UseTimeStamp Then Throw New Exception("删除数据出错：" & p_FromData.QueryTableName & "没有主关键字，无法进行实体删除操作")
             For l_Row = 0 To .Count - 1
                 l_FieldName = .Item(l_Row)("FieldName").ToString
-                l_ParaName = ParaOrinigalPrefix & l_FieldName
+                l_ParaName = ParaOriginalPrefix & l_FieldName
                 l_FieldType = CType(.Item(l_Row)("FieldType"), Integer)
                 l_FieldLenStr = .Item(l_Row)("FieldLen").ToString
                 Dim l_OType As OracleClient.OracleType = CType(l_FieldType, OracleClient.OracleType)
@@ -277,7 +276,7 @@ Friend Class clsOracleMake
             If .Count = 0 AndAlso Not p_UseTimeStamp Then Throw New Exception("更新数据出错：" & p_FromData.QueryTableName & "没有主关键字，无法进行实体更新操作")
             For l_Row = 0 To .Count - 1
                 l_FieldName = .Item(l_Row)("FieldName").ToString
-                l_ParaName = ParaOrinigalPrefix & l_FieldName
+                l_ParaName = ParaOriginalPrefix & l_FieldName
                 l_FieldType = CType(.Item(l_Row)("FieldType"), Integer)
                 l_FieldLenStr = .Item(l_Row)("FieldLen").ToString
                 Dim l_OType As OracleClient.OracleType = CType(l_FieldType, OracleClient.OracleType)

@@ -57,38 +57,38 @@ Friend Class clsSysTable
             Case Database.MSSQL, Database.MSSQL2005
                 Select Case p_VBType
                     Case GetType(Short).ToString, GetType(Integer).ToString
-                        Return 8
+                        Return SqlDbType.Int
                     Case GetType(Decimal).ToString, GetType(Double).ToString
-                        Return 5
+                        Return SqlDbType.Decimal
                     Case GetType(Date).ToString
-                        Return 4
+                        Return SqlDbType.DateTime
                     Case Else
-                        Return 22
+                        Return SqlDbType.VarChar
                 End Select
             Case Database.ORACLE
                 Select Case p_VBType
                     Case GetType(Short).ToString, GetType(Integer).ToString
-                        Return 13
+                        Return OracleClient.OracleType.Number
                     Case GetType(Decimal).ToString, GetType(Double).ToString
-                        Return 30
+                        Return OracleClient.OracleType.Double
                     Case GetType(Date).ToString
-                        Return 6
+                        Return OracleClient.OracleType.DateTime
                     Case Else
-                        Return 22
+                        Return OracleClient.OracleType.VarChar
                 End Select
             Case Database.ACCESS
                 Select Case p_VBType
                     Case GetType(Short).ToString, GetType(Integer).ToString
-                        Return 3
+                        Return OleDb.OleDbType.Integer
                     ' Only Access gives Decimal and Double different codes.
                     Case GetType(Decimal).ToString
-                        Return 14
+                        Return OleDb.OleDbType.Decimal
                     Case GetType(Double).ToString
-                        Return 5
+                        Return OleDb.OleDbType.Double
                     Case GetType(Date).ToString
-                        Return 7
+                        Return OleDb.OleDbType.Date
                     Case Else
-                        Return 200
+                        Return OleDb.OleDbType.VarChar
                 End Select
         End Select
     End Function

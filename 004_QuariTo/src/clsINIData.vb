@@ -94,7 +94,6 @@ Public Class clsINIData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_INI)
         '添加字段
@@ -109,26 +108,21 @@ Public Class clsINIData
         Call Columns.Add(INI_MOADDRESS, GetType(System.String)) '邮件地址
         Call Columns.Add(INI_SERIALNO, GetType(System.String))
 
-        ucitem = Table
         '设置默认值
         '公司名称
-        ucitem.Columns(INI_COMPANYNAME).DefaultValue = ""
+        Table.Columns(INI_COMPANYNAME).DefaultValue = ""
         '中央处理器编号
-        ucitem.Columns(INI_CPUID).DefaultValue = ""
+        Table.Columns(INI_CPUID).DefaultValue = ""
         '使用期限
-        ucitem.Columns(INI_EXPIRATIONDAYS).DefaultValue = ""
+        Table.Columns(INI_EXPIRATIONDAYS).DefaultValue = ""
         '首次运行日期期
-        ucitem.Columns(INI_FIRSTDT).DefaultValue = ""
+        Table.Columns(INI_FIRSTDT).DefaultValue = ""
         '序列号验证信息
-        ucitem.Columns(INI_INKEY).DefaultValue = ""
+        Table.Columns(INI_INKEY).DefaultValue = ""
         '电子邮件地址
-        ucitem.Columns(INI_MOADDRESS).DefaultValue = ""
+        Table.Columns(INI_MOADDRESS).DefaultValue = ""
         '序列号
-        ucitem.Columns(INI_SERIALNO).DefaultValue = ""
-
-
-        ' Clears only the local alias; the table is still held by Table and added below.
-        ucitem = Nothing
+        Table.Columns(INI_SERIALNO).DefaultValue = ""
 
         ' Added last, once columns and defaults are in place.
         Me.Tables.Add(Table)

@@ -92,7 +92,6 @@ Public Class clsLoginLogData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_LOGINLOG)
         '添加字段
@@ -106,20 +105,18 @@ Public Class clsLoginLogData
         ' LogOutDT gets no default and stays DBNull until a logout time is written.
         Call Columns.Add(LOGINLOG_LOGOUTDT, GetType(System.DateTime))
 
-        ucitem = Table
         '设置默认值
-        ucitem.Columns(LOGINLOG_USERID).DefaultValue = ""
-        ucitem.Columns(LOGINLOG_WORKSTATION).DefaultValue = ""
+        Table.Columns(LOGINLOG_USERID).DefaultValue = ""
+        Table.Columns(LOGINLOG_WORKSTATION).DefaultValue = ""
         ' 0 records a failed login, so a row that never sets LoginFlag counts as a failure.
-        ucitem.Columns(LOGINLOG_LOGINFLAG).DefaultValue = 0
+        Table.Columns(LOGINLOG_LOGINFLAG).DefaultValue = 0
         ' Now() is evaluated once here, so every row added without its own LogInDT gets the
         ' time this table was built, not the time of the row.
-        ucitem.Columns(LOGINLOG_LOGINDT).DefaultValue = Now()
-        ucitem.Columns(LOGINLOG_ERRORINFO).DefaultValue = ""
+        Table.Columns(LOGINLOG_LOGINDT).DefaultValue = Now()
+        Table.Columns(LOGINLOG_ERRORINFO).DefaultValue = ""
         ' LineID is given no DefaultValue because ADO.NET refuses AutoIncrement on a column
         ' that has one. New rows are numbered 0, 1, 2 and on unless a seed is set.
-        ucitem.Columns(LOGINLOG_LINEID).AutoIncrement = True
-        ucitem = Nothing
+        Table.Columns(LOGINLOG_LINEID).AutoIncrement = True
 
         If v_MakeKey Then
             With Table

@@ -106,7 +106,6 @@ Public Class clsMaterialData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_MATERIAL)
         '添加字段
@@ -127,21 +126,18 @@ Public Class clsMaterialData
         Call Columns.Add(MATERIAL_UPDATEDT, GetType(System.DateTime))
         Call Columns.Add(MATERIAL_OPERATOR, GetType(System.String))
 
-        ucitem = Table
         '设置默认值
-        ucitem.Columns(MATERIAL_WIRINGBOARDID).DefaultValue = ""
-        ucitem.Columns(MATERIAL_MATERIALNO).DefaultValue = ""
-        ucitem.Columns(MATERIAL_MATERIALNAME).DefaultValue = ""
-        ucitem.Columns(MATERIAL_CARMODE).DefaultValue = ""
-        ucitem.Columns(MATERIAL_REMARK).DefaultValue = ""
+        Table.Columns(MATERIAL_WIRINGBOARDID).DefaultValue = ""
+        Table.Columns(MATERIAL_MATERIALNO).DefaultValue = ""
+        Table.Columns(MATERIAL_MATERIALNAME).DefaultValue = ""
+        Table.Columns(MATERIAL_CARMODE).DefaultValue = ""
+        Table.Columns(MATERIAL_REMARK).DefaultValue = ""
         ' CreateDT and UpdateDT both take the single Now() value read while the table is
         ' built, so rows added later without their own times share that moment.
-        ucitem.Columns(MATERIAL_CREATEDT).DefaultValue = Now()
-        ucitem.Columns(MATERIAL_CREATEOR).DefaultValue = ""
-        ucitem.Columns(MATERIAL_UPDATEDT).DefaultValue = Now()
-        ucitem.Columns(MATERIAL_OPERATOR).DefaultValue = ""
-        ' Only the alias is cleared; Table still refers to the same table.
-        ucitem = Nothing
+        Table.Columns(MATERIAL_CREATEDT).DefaultValue = Now()
+        Table.Columns(MATERIAL_CREATEOR).DefaultValue = ""
+        Table.Columns(MATERIAL_UPDATEDT).DefaultValue = Now()
+        Table.Columns(MATERIAL_OPERATOR).DefaultValue = ""
 
         If v_MakeKey Then
             With Table

@@ -158,7 +158,6 @@ Public Class clsUserInfoData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_USERINFO)
         '添加字段
@@ -189,42 +188,39 @@ Public Class clsUserInfoData
         Call Columns.Add(USERINFO_OPERATOR, GetType(System.String))
         Call Columns.Add(USERINFO_REMARK, GetType(System.String))
 
-        ucitem = Table
         '设置默认值
         '用户ID
-        ucitem.Columns(USERINFO_USERID).DefaultValue = ""
+        Table.Columns(USERINFO_USERID).DefaultValue = ""
         '密码：无默认值，新用户的密码须明确设置
-        ucitem.Columns(USERINFO_PASSWORD).DefaultValue = DBNull.Value
+        Table.Columns(USERINFO_PASSWORD).DefaultValue = DBNull.Value
         'User状态
-        ucitem.Columns(USERINFO_USERSTATUS).DefaultValue = 0
+        Table.Columns(USERINFO_USERSTATUS).DefaultValue = 0
         '管理员标识：1是；0否
-        ucitem.Columns(USERINFO_ADMINFLAG).DefaultValue = 0
+        Table.Columns(USERINFO_ADMINFLAG).DefaultValue = 0
         '用户呢名
-        ucitem.Columns(USERINFO_USERNAME).DefaultValue = ""
+        Table.Columns(USERINFO_USERNAME).DefaultValue = ""
         '员工ID
-        ucitem.Columns(USERINFO_STAFFID).DefaultValue = ""
+        Table.Columns(USERINFO_STAFFID).DefaultValue = ""
         '性别
-        ucitem.Columns(USERINFO_GENDER).DefaultValue = 0
+        Table.Columns(USERINFO_GENDER).DefaultValue = 0
         '电子邮件
-        ucitem.Columns(USERINFO_EMAIL).DefaultValue = ""
+        Table.Columns(USERINFO_EMAIL).DefaultValue = ""
         '电话号码
-        ucitem.Columns(USERINFO_PHONENO).DefaultValue = ""
+        Table.Columns(USERINFO_PHONENO).DefaultValue = ""
         '用户职务
-        ucitem.Columns(USERINFO_USERPOSITION).DefaultValue = ""
+        Table.Columns(USERINFO_USERPOSITION).DefaultValue = ""
         '部门
-        ucitem.Columns(USERINFO_DEPT).DefaultValue = ""
+        Table.Columns(USERINFO_DEPT).DefaultValue = ""
         '更改密码周期
-        ucitem.Columns(USERINFO_CHANGEDAYS).DefaultValue = 0
+        Table.Columns(USERINFO_CHANGEDAYS).DefaultValue = 0
         '创建日期
-        ucitem.Columns(USERINFO_CREATEDT).DefaultValue = Now()
+        Table.Columns(USERINFO_CREATEDT).DefaultValue = Now()
         '更新日期
-        ucitem.Columns(USERINFO_UPDATEDT).DefaultValue = Now()
+        Table.Columns(USERINFO_UPDATEDT).DefaultValue = Now()
         '修改人员
-        ucitem.Columns(USERINFO_OPERATOR).DefaultValue = ""
+        Table.Columns(USERINFO_OPERATOR).DefaultValue = ""
         '备注
-        ucitem.Columns(USERINFO_REMARK).DefaultValue = ""
-        ' Clears only the alias; the table is still held by Table and added below.
-        ucitem = Nothing
+        Table.Columns(USERINFO_REMARK).DefaultValue = ""
 
         If v_MakeKey Then
             With Table

@@ -67,16 +67,12 @@ Public Class clsUserMenuData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_USERMENU)
         '添加字段
         Columns = Table.Columns
         Call Columns.Add(USERMENU_USERID, GetType(System.String))
         Call Columns.Add(USERMENU_MENUID, GetType(System.String))
-
-        ucitem = Table
-        ucitem = Nothing
 
         ' Rows.Find on this table throws, since it has no primary key.
         Me.Tables.Add(Table)

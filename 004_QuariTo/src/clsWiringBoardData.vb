@@ -102,7 +102,6 @@ Public Class clsWiringBoardData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_WIRINGBOARD)
         '添加字段
@@ -122,25 +121,23 @@ Public Class clsWiringBoardData
         Call Columns.Add(WIRINGBOARD_UPDATEDT, GetType(System.DateTime))
         Call Columns.Add(WIRINGBOARD_OPERATOR, GetType(System.String))
 
-        ucitem = Table
         '设置默认值
         '接线工装编码
-        ucitem.Columns(WIRINGBOARD_WIRINGBOARDNO).DefaultValue = ""
+        Table.Columns(WIRINGBOARD_WIRINGBOARDNO).DefaultValue = ""
         '接线工装名称
-        ucitem.Columns(WIRINGBOARD_WIRINGBOARDNAME).DefaultValue = ""
+        Table.Columns(WIRINGBOARD_WIRINGBOARDNAME).DefaultValue = ""
         '车型
-        ucitem.Columns(WIRINGBOARD_CARMODE).DefaultValue = ""
+        Table.Columns(WIRINGBOARD_CARMODE).DefaultValue = ""
         '备注
-        ucitem.Columns(WIRINGBOARD_REMARK).DefaultValue = ""
+        Table.Columns(WIRINGBOARD_REMARK).DefaultValue = ""
         '创建日期
-        ucitem.Columns(WIRINGBOARD_CREATEDT).DefaultValue = Now()
+        Table.Columns(WIRINGBOARD_CREATEDT).DefaultValue = Now()
         '创建者
-        ucitem.Columns(WIRINGBOARD_CREATEOR).DefaultValue = ""
+        Table.Columns(WIRINGBOARD_CREATEOR).DefaultValue = ""
         '更新日期
-        ucitem.Columns(WIRINGBOARD_UPDATEDT).DefaultValue = Now()
+        Table.Columns(WIRINGBOARD_UPDATEDT).DefaultValue = Now()
         '修改人员
-        ucitem.Columns(WIRINGBOARD_OPERATOR).DefaultValue = ""
-        ucitem = Nothing
+        Table.Columns(WIRINGBOARD_OPERATOR).DefaultValue = ""
 
         If v_MakeKey Then
             With Table

@@ -122,7 +122,6 @@ Public Class clsWiringBoardMatchResultData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_WIRINGBOARDMATCHRESULT)
         '添加字段
@@ -143,22 +142,20 @@ Public Class clsWiringBoardMatchResultData
         Call Columns.Add(WIRINGBOARDMATCHRESULT_WORKSTATION, GetType(System.String))
         Call Columns.Add(WIRINGBOARDMATCHRESULT_OPERATOR, GetType(System.String))
 
-        ucitem = Table
         '设置默认值
         '批产号
-        ucitem.Columns(WIRINGBOARDMATCHRESULT_BATCHID).DefaultValue = ""
+        Table.Columns(WIRINGBOARDMATCHRESULT_BATCHID).DefaultValue = ""
         '物料ID
-        ucitem.Columns(WIRINGBOARDMATCHRESULT_MATERIALID).DefaultValue = ""
+        Table.Columns(WIRINGBOARDMATCHRESULT_MATERIALID).DefaultValue = ""
         '匹配标识(0失败;1成功)
-        ucitem.Columns(WIRINGBOARDMATCHRESULT_MATCHFLAG).DefaultValue = 0
+        Table.Columns(WIRINGBOARDMATCHRESULT_MATCHFLAG).DefaultValue = 0
         '匹配时间:更新班产单中的产品绑定工位的最后扫描时间，以此确定产品的工步位置
-        ucitem.Columns(WIRINGBOARDMATCHRESULT_MATCHDT).DefaultValue = Now()
+        Table.Columns(WIRINGBOARDMATCHRESULT_MATCHDT).DefaultValue = Now()
         '工作站名称
-        ucitem.Columns(WIRINGBOARDMATCHRESULT_WORKSTATION).DefaultValue = ""
+        Table.Columns(WIRINGBOARDMATCHRESULT_WORKSTATION).DefaultValue = ""
         ' No DefaultValue is set on LineID because ADO.NET rejects AutoIncrement on a column
         ' that has one. New rows are numbered 0, 1, 2 and on unless a seed is given.
-        ucitem.Columns(WIRINGBOARDMATCHRESULT_LINEID).AutoIncrement = True
-        ucitem = Nothing
+        Table.Columns(WIRINGBOARDMATCHRESULT_LINEID).AutoIncrement = True
 
         If v_MakeKey Then
             With Table

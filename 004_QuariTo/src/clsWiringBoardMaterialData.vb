@@ -78,7 +78,6 @@ Public Class clsWiringBoardMaterialData
     Private Sub SubBuildDataTables(ByVal p_MakeKey As Boolean)
         Dim Table As DataTable
         Dim Columns As DataColumnCollection
-        Dim ucitem As DataTable
 
         Table = New DataTable(TB_WIRINGBOARDMATERIAL)
         '添加字段
@@ -90,11 +89,9 @@ Public Class clsWiringBoardMaterialData
         Call Columns.Add(WIRINGBOARDMATERIAL_CREATEDT, GetType(System.DateTime))
         Call Columns.Add(WIRINGBOARDMATERIAL_CREATEOR, GetType(System.String))
 
-        ucitem = Table
         '设置默认值
-        ucitem.Columns(WIRINGBOARDMATERIAL_CREATEDT).DefaultValue = Now()
-        ucitem.Columns(WIRINGBOARDMATERIAL_CREATEOR).DefaultValue = ""
-        ucitem = Nothing
+        Table.Columns(WIRINGBOARDMATERIAL_CREATEDT).DefaultValue = Now()
+        Table.Columns(WIRINGBOARDMATERIAL_CREATEOR).DefaultValue = ""
 
         If v_MakeKey Then
             With Table

@@ -1236,8 +1236,7 @@ Friend Class clsAccessDAL
     ''' 2005/03/22 Add      支持clsProcedurePara 里的Size属性
     '''</history>
     Private Function GetParameter(ByVal p_ProPara As clsPara) As OleDb.OleDbParameter
-        Dim MyPara As New OleDb.OleDbParameter
-        MyPara = New OleDb.OleDbParameter(p_ProPara.Name, Me.GetDBType(p_ProPara.DBType))
+        Dim MyPara As New OleDb.OleDbParameter(p_ProPara.Name, Me.GetDBType(p_ProPara.DBType))
         ' A Nothing value is sent as a database null.
         If Not p_ProPara.Value Is Nothing Then
             MyPara.Value = p_ProPara.Value

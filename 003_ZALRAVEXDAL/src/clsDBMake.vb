@@ -355,19 +355,19 @@ Friend MustInherit Class clsDBMake
 	''' example FieldName "CustID", link table "Customer" and LinkDes "CustName" give
 	''' "Customer.CustName As CustID".
 	''' </summary>
-	Protected Function GetSelect(ByVal p_Where As clsWhere, ByVal l_SelectFields As clsDDClassInfoData) As String
+	Protected Function GetSelect(ByVal p_Where As clsWhere, ByVal p_SelectFields As clsDDClassInfoData) As String
 		Dim sbSQL As New StringBuilder
 		Dim l_FieldName As String
 		Dim l_SelectField As String
 		Dim i As Integer
-		Dim tblDDClassInfo As DataTable = l_SelectFields.zdDDClassInfo
+		Dim tblDDClassInfo As DataTable = p_SelectFields.zdDDClassInfo
 		For i = 0 To tblDDClassInfo.Rows.Count - 1
 			l_FieldName = tblDDClassInfo.Rows(i).Item("FieldName").ToString
 			If tblDDClassInfo.Rows(i).Item("LinkTableName").ToString = "" Then
 				If IsIncludeAs(l_FieldName) Then
 					l_SelectField = l_FieldName
 				Else
-					l_SelectField = l_SelectFields.QueryTableName & "." & l_FieldName
+					l_SelectField = p_SelectFields.QueryTableName & "." & l_FieldName
 				End If
 			Else
 				l_SelectField = tblDDClassInfo.Rows(i).Item("LinkTableName").ToString & "." & tblDDClassInfo.Rows(i).Item("LinkDes").ToString
@@ -401,7 +401,7 @@ Friend MustInherit Class clsDBMake
 		Return sbSQL.ToString
 	End Function
 	Protected Function GetFrom(ByVal p_FromData As clsDDClassInfoData, ByVal p_Where As clsWhere, _
-		Optional ByVal l_SelectFields As clsDDClassInfoData = Nothing) As String
+		Optional ByVal p_SelectFields As clsDDClassInfoData = Nothing) As String
 		Dim sb As New StringBuilder
 		Dim l_TByDD() As String
 		Dim i As Integer, j As Integer
@@ -414,8 +414,8 @@ Friend MustInherit Class clsDBMake
 		' Collects candidate tables from select link tables and from where tables other than
 		' the query table. The leading commas leave an empty first entry, which never matches
 		' a link table.
-		If Not (l_SelectFields Is Nothing) Then
-			Dim l_Select As DataTable = l_SelectFields.zdDDClassInfo
+		If Not (p_SelectFields Is Nothing) Then
+			Dim l_Select As DataTable = p_SelectFields.zdDDClassInfo
 			For i = 0 To l_Select.Rows.Count - 1
 				If Not (l_Select.Rows(i).Item("LinkTableName").ToString = "") Then _
 					sbFrom.Append("," & l_Select.Rows(i).Item("LinkTableName").ToString)
@@ -527,7 +527,7 @@ Friend MustInherit Class clsDBMake
 	''' Returns "" unless some where-select row uses an aggregate. The group list is every
 	''' selected dictionary field plus each where-select column that has no function.
 	''' </summary>
-	Protected Function GetGroupBy(ByVal p_Where As clsWhere, ByVal l_SelectFields As clsDDClassInfoData) As String
+	Protected Function GetGroupBy(ByVal p_Where As clsWhere, ByVal p_SelectFields As clsDDClassInfoData) As String
 		Dim sbSQL As New StringBuilder
 
 		Dim i As Integer
@@ -545,10 +545,10 @@ Friend MustInherit Class clsDBMake
 
 		If l_HasGB Then
 			'构造分组查询字段
-			Dim tblDDClassInfo As DataTable = l_SelectFields.zdDDClassInfo
+			Dim tblDDClassInfo As DataTable = p_SelectFields.zdDDClassInfo
 			For i = 0 To tblDDClassInfo.Rows.Count - 1
 				If tblDDClassInfo.Rows(i).Item("LinkTableName").ToString = "" Then
-					l_FieldName = l_SelectFields.QueryTableName & "." & tblDDClassInfo.Rows(i).Item("FieldName").ToString
+					l_FieldName = p_SelectFields.QueryTableName & "." & tblDDClassInfo.Rows(i).Item("FieldName").ToString
 				Else
 					l_FieldName = tblDDClassInfo.Rows(i).Item("LinkTableName").ToString & "." & tblDDClassInfo.Rows(i).Item("LinkDes").ToString
 				End If

@@ -1184,8 +1184,7 @@ Friend Class clsMssqlDAL
     '从ProPara中获取查询时所需的Parameter
     Private Function GetParameter(ByVal p_ProPara As clsPara) As SqlParameter
 
-        Dim v_Para As New SqlParameter
-        v_Para = New SqlParameter(p_ProPara.Name, GetDBType(p_ProPara.DBType))
+        Dim v_Para As New SqlParameter(p_ProPara.Name, GetDBType(p_ProPara.DBType))
 
         If Not p_ProPara.Value Is Nothing Then
             v_Para.Value = p_ProPara.Value

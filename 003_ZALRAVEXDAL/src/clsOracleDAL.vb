@@ -691,14 +691,14 @@ Friend Class clsOracleDAL
     ''' An empty class or table name means empty metadata is used for building the condition.
     ''' </summary>
     Public Function GetWhereSQL(ByVal p_Where As clsWhere, ByVal p_ClassName As String, ByVal p_TableName As String) As String Implements iDAL.GetWhereSQL
-        Dim p_Data As New clsData
+        Dim tData As New clsData
         Dim strSQL As String = ""
-        p_Data.ClassName = p_ClassName
+        tData.ClassName = p_ClassName
         Dim tDDClassInfoData As ZALRAVEX.DD.clsDDClassInfoData
         If p_ClassName = "" Or p_TableName = "" Then
             tDDClassInfoData = New ZALRAVEX.DD.clsDDClassInfoData(True)
         Else
-            tDDClassInfoData = GetClassInfoDataByTableName(p_Data, p_TableName, False)
+            tDDClassInfoData = GetClassInfoDataByTableName(tData, p_TableName, False)
         End If
         strSQL = DBMake.FunMakeWhere(p_Where, tDDClassInfoData)
         Return strSQL
@@ -739,9 +739,9 @@ Friend Class clsOracleDAL
         Dim strError As String = ""
         Try
             If p_SQL.Length >= 6 AndAlso p_SQL.Substring(0, 6) = "select" Then
-                Dim p_DataPara As New clsParaPackage
-                p_DataPara.CommandText = p_SQL
-                ExecSQLNonQuery(p_DataPara)
+                Dim tDataPara As New clsParaPackage
+                tDataPara.CommandText = p_SQL
+                ExecSQLNonQuery(tDataPara)
             Else
                 If p_SQL = "" Then
                     strError = "组合数据为空！"
@@ -959,8 +959,7 @@ Friend Class clsOracleDAL
     ''' as given.
     ''' </summary>
     Private Function GetParameter(ByVal p_ProPara As clsPara) As OracleClient.OracleParameter
-        Dim paraSelect As New OracleClient.OracleParameter
-        paraSelect = New OracleClient.OracleParameter(p_ProPara.Name, GetDBType(p_ProPara.DBType))
+        Dim paraSelect As New OracleClient.OracleParameter(p_ProPara.Name, GetDBType(p_ProPara.DBType))
 
         If Not p_ProPara.Value Is Nothing Then
             paraSelect.Value = p_ProPara.Value

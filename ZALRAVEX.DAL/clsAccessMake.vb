@@ -153,7 +153,7 @@ Friend Class clsAccessMake
             p_Value = p_Value.Replace("--", "")
             ' Date types count as string types here, so they are quoted before GetValueByFieldType
             ' wraps them in CDate.
-            If IsDBStringType(CType(p_Type, Integer)) Then
+            If IsDBStringType(p_Type) Then
                 p_Value = p_Value.Replace("'", "''")
                 Select Case p_Operator
                     Case SQLOperator.In, SQLOperator.NotIn
@@ -167,7 +167,7 @@ Friend Class clsAccessMake
                         p_Value = "'%" & p_Value & "'"
                     Case Else
                         p_Value = "'" & p_Value & "'"
-                        p_Value = Me.GetValueByFieldType(CType(p_Type, Integer), p_Value)
+                        p_Value = Me.GetValueByFieldType(p_Type, p_Value)
                 End Select
             Else
                 ' Non-string values go into the SQL unquoted, so each comma-separated item is
@@ -178,7 +178,7 @@ Friend Class clsAccessMake
                         ' For example, "1,2" becomes (1,2).
                         p_Value = "(" & p_Value & ")"
                     Case Else
-                        p_Value = Me.GetValueByFieldType(CType(p_Type, Integer), p_Value)
+                        p_Value = Me.GetValueByFieldType(p_Type, p_Value)
                 End Select
             End If
             Return p_Value

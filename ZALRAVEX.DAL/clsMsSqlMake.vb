@@ -21,7 +21,7 @@ Class clsMsSqlMake
         End Select
     End Function
     Protected Overrides Function GetDefaultDBType() As Integer
-        Return CInt(SqlDbType.VarChar)
+        Return SqlDbType.VarChar
     End Function
     Protected Overrides Function GetTimeStampField(ByVal p_From As DD.clsDDClassInfoData) As String
         Dim l_NameOfTimestamp As String = ""
